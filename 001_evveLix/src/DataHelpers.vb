@@ -14,8 +14,8 @@ Imports Newtonsoft.Json
 Friend Module DataHelpers
 
     Public Function CollapseWhitespace(ByVal Cadena As String) As String
-        ' Word boundaries keep AAAA unchanged; only a standalone AAA becomes AA.
-        Return Regex.Replace(Cadena, "\b(AAA)\b", "AA")
+        ' Each run of whitespace (spaces, tabs, line breaks) becomes one space.
+        Return Regex.Replace(Cadena, "\s+", " ")
     End Function
 
     ''' <summary>

@@ -89,8 +89,8 @@ Public Class PluginMySQL
         Dim Request As String
 
         With CX
-            .ConnectionString = "Database=" & aCX.Server & ";" &
-        "Host=" & aCX.Catalog & ";" &
+            .ConnectionString = "Database=" & aCX.Catalog & ";" &
+        "Host=" & aCX.Server & ";" &
         "User Id=" & aCX.Cx_User & ";" &
         "Password=" & aCX.Cx_Pwd & ";"
         End With
@@ -179,11 +179,10 @@ Public Class PluginMySQL
         End If
 
         Try
-            Request = "SELECT COLUMN_NAME," & vbCrLf &
+            Request = "SELECT TABLE_NAME, COLUMN_NAME," & vbCrLf &
                           "DATA_TYPE" & vbCrLf &
                           "FROM information_schema.columns" & vbCrLf &
-                          "WHERE table_name = '" & Catalog & "'" & vbCrLf &
-                          "AND Table_schema = '" & Catalog & "'"
+                          "WHERE Table_schema = '" & Catalog & "'"
             Request = DataHelpers.CollapseWhitespace(Request)
 
             Dim myDataTable As DataTable = New DataTable

@@ -305,7 +305,7 @@ Public Class PluginNIXXIS
                     Dim _Column As String = String.Empty
                     Dim _Value As String = String.Empty
 
-                    For Each Data In Item
+                    For Each Data As JToken In Item
 
                         Dim property_field = DirectCast(Data, JProperty)
                         Dim objectValue = property_field.CreateReader

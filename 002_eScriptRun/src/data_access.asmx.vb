@@ -13,7 +13,6 @@ Imports System.Web.Script.Serialization
 Imports System.Text
 Imports log4net
 Imports log4net.Repository.Hierarchy
-Imports [Select].HtmlToPdf
 Imports RestSharp
 Imports RestSharp.Authenticators
 
@@ -1889,10 +1888,10 @@ Public Class data_access
 
             If jsonResponse <> String.Empty Then
 
-                Dim CX_REQUEST As CX = Newtonsoft.Json.JsonConvert.DeserializeObject(Of CX)(jsonResponse)
+                Dim CX_REQUEST As CxConfiguration = Newtonsoft.Json.JsonConvert.DeserializeObject(Of CxConfiguration)(jsonResponse)
 
                 'store in memory the current connexion info
-                If CX_REQUEST.Access_Plugin = String.Empty Or CX_REQUEST.Access_Plugin.ToUpper = "SQL_Server" Then 'SQL Server
+                If CX_REQUEST.Access_Plugin = String.Empty Or CX_REQUEST.Access_Plugin.ToUpper = "SQL_SERVER" Then 'SQL Server
                     Using plugin As PluginSQL = New PluginSQL
 
                         Dim CX As PluginSQL.CX_DESCRIPTION = New PluginSQL.CX_DESCRIPTION
@@ -1916,7 +1915,7 @@ Public Class data_access
                         End If
 
                     End Using 'plugin whith SQL Server
-                ElseIf CX_REQUEST.Access_Plugin.ToUpper = "MySql_Maria" Then 'mySql
+                ElseIf CX_REQUEST.Access_Plugin.ToUpper = "MYSQL_MARIA" Then 'mySql
 
                     Using plugin As PluginMySQL = New PluginMySQL
 

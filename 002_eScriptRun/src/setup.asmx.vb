@@ -259,7 +259,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -335,7 +335,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -380,7 +380,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -424,7 +424,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -471,7 +471,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -515,7 +515,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -562,7 +562,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -604,7 +604,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -649,7 +649,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -694,7 +694,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -744,7 +744,7 @@ Public Class setup
         If Application(token)(0) = String.Empty Then ' empty ? then atomic request per REST
             Return "{ ""ErrorCode"" : ""MISSING_EXT_PARAMETER"", ""ErrorMessage"" : ""Missing neccessary information on Rest API"" }"
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -802,7 +802,7 @@ Public Class setup
             Answer.ErrorMessage = Ctes.MISSING_EXT_PARAMETER_MSG
             Return Answer
         Else
-            Dim thePluginInName As String = Application(token)(0).Plugin
+            Dim thePluginInName As String = Application(token)(1).Plugin
             If thePluginInName = Ctes.PLUGIN_CX_SQL Then
                 Using MySQL As New evveLix.PluginSQL
                     Dim theresult1 As QueryAnswer
@@ -862,7 +862,7 @@ Public Class setup
         End If
 
         Dim command As MySqlCommand
-        Dim thePluginInName As String = Application(token)(0).Plugin
+        Dim thePluginInName As String = Application(token)(1).Plugin
         If thePluginInName = Ctes.PLUGIN_CX_SQL Then
             Using MySQL As New evveLix.PluginSQL
                 Dim theresult1 As QueryAnswer

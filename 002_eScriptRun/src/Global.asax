@@ -1,0 +1,1 @@
+<%@ Application Inherits="eScriptRun.Global_asax" %>

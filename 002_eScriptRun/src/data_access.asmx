@@ -1,0 +1,1 @@
+<%@ WebService Class="eScriptRun.data_access" %>
