@@ -47,6 +47,16 @@ Public Class Site
                          .Cx_User = "escript", .Cx_Pwd = Password, .Designation = "Back end data"}
     End Function
 
+    ''' <summary>Connects the site's MariaDB database through InitExterne; gives its token.</summary>
+    Public Function ConnectMariaDB(ByVal Guid_Cx As String) As String
+        Return Token(InitExterne(MariaDB(Guid_Cx))(0))
+    End Function
+
+    ''' <summary>Runs a SQL script on a connected data source (CheckExecSqlScript with Exec).</summary>
+    Public Sub Exec(ByVal Token As String, ByVal ParamArray Lines As String())
+        Assert.Equal("{}", Post("setup", "CheckExecSqlScript", New With {.token = Token, .Script = String.Join(vbLf, Lines), .Exec = True}).ToString())
+    End Sub
+
     Public Shared Function Token(ByVal Content As String) As String
         Return Regex.Match(Content, "<GUID> :(.*?)</GUID>").Groups(1).Value
     End Function

@@ -90,7 +90,7 @@ Public Class PluginSQL
 
         'Test Connection
         Using Connection As New SqlClient.SqlConnection
-            Connection.ConnectionString = _CX.ConnectionString & ";provider = System.Data.SqlClient"
+            Connection.ConnectionString = _CX.ConnectionString
             Try
                 Connection.Open()
 
@@ -762,7 +762,7 @@ Public Class PluginSQL
         getFullCSV = New QueryAnswer
 
         Try
-            Using CXX As New SqlClient.SqlConnection(CX.ConnectionString & ";provider = System.Data.SqlClient")
+            Using CXX As New SqlClient.SqlConnection(CX.ConnectionString)
                 Dim dtX As New DataTable
                 DA = New SqlClient.SqlDataAdapter
                 Dim Scmdx As SqlClient.SqlCommand = CXX.CreateCommand
