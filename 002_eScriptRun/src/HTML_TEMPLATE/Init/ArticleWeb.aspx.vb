@@ -1,0 +1,3 @@
+Partial Class ArticleWeb
+    Inherits System.Web.UI.Page
+End Class

@@ -1,0 +1,2 @@
+<%@ Page Inherits="Liste_Article" %>
+<html><body></body></html>

@@ -1,0 +1,2 @@
+<%@ Page Inherits="Timer_Article_Web" %>
+<html><body></body></html>

@@ -1,0 +1,3 @@
+Public Class Global_asax
+    Inherits System.Web.HttpApplication
+End Class
