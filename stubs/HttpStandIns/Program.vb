@@ -30,6 +30,7 @@ Module Program
                 Select Case Request.Segments(0).ToLower()
                     Case "desktop" : Answer = ConfigServer.Answer(Request)
                     Case "nixxis" : Answer = NixxisServer.Answer(Request)
+                    Case "icr" : Answer = IcrServer.Answer(Request)
                     Case Else : Answer = StandInAnswer.Status(404, "Not Found")
                 End Select
             End SyncLock
