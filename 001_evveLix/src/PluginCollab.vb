@@ -221,7 +221,7 @@ Public Class PluginCollab
             l_INT_CMP_ContactLists = Collab_Tables(aCX, CInt(l_INT_CMP_ServicesType.Item(cpt1)(0)))
 
             For cpt2 = 0 To l_INT_CMP_ContactLists.Count - 1
-                l_AL_Collab_ListTable.Add("""" & l_INT_CMP_ServicesType.Item(cpt1)(0).ToString & "." & l_INT_CMP_ServicesType.Item(cpt1)(1).ToString & "." & l_INT_CMP_ContactLists.Item(cpt2)(0).ToString & "." & l_INT_CMP_ContactLists.Item(cpt2)(1).ToString)
+                l_AL_Collab_ListTable.Add("""" & l_INT_CMP_ServicesType.Item(cpt1)(0).ToString & "," & l_INT_CMP_ServicesType.Item(cpt1)(1).ToString & "," & l_INT_CMP_ContactLists.Item(cpt2)(0).ToString & "," & l_INT_CMP_ContactLists.Item(cpt2)(1).ToString)
             Next
         Next
 

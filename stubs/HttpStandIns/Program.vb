@@ -31,6 +31,7 @@ Module Program
                     Case "desktop" : Answer = ConfigServer.Answer(Request)
                     Case "nixxis" : Answer = NixxisServer.Answer(Request)
                     Case "icr" : Answer = IcrServer.Answer(Request)
+                    Case "collab" : Answer = CollabServer.Answer(Request)
                     Case Else : Answer = StandInAnswer.Status(404, "Not Found")
                 End Select
             End SyncLock
