@@ -48,7 +48,7 @@ start_services() {
     wait_port 9100 "HTTP stand-ins"
   fi
 
-  mkdir -p "$RUN/maildir"
+  mkdir -p "$RUN/maildir/tmp" "$RUN/maildir/new" "$RUN/maildir/cur"
   /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$RUN/maildir" >"$RUN/smtp.log" 2>&1 &
   PIDS+=($!)
   wait_port 2525 SMTP

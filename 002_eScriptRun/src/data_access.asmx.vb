@@ -1667,7 +1667,7 @@ Public Class data_access
         Dim EMAILSERVERList As ArrayList = New ArrayList
         Dim ArrayOneClientJson As Object = (New JavaScriptSerializer).Deserialize(Of Object)(jsonAnswer)
 
-        For i As Object = 0 To (CType(ArrayOneClientJson, Object).Length - 1)
+        For i As Object = 0 To (CType(ArrayOneClientJson, ICollection).Count - 1)
 
             Dim OneClientJson As Object = ArrayOneClientJson(i)
 

@@ -32,6 +32,7 @@ Module Program
                     Case "nixxis" : Answer = NixxisServer.Answer(Request)
                     Case "icr" : Answer = IcrServer.Answer(Request)
                     Case "collab" : Answer = CollabServer.Answer(Request)
+                    Case "sms" : Answer = SmsProvider.Answer(Request)
                     Case Else : Answer = StandInAnswer.Status(404, "Not Found")
                 End Select
             End SyncLock
