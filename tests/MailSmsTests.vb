@@ -5,6 +5,12 @@
 Public Class MailSmsTests
     Private ReadOnly Browser As New Site()
 
+    Public Sub New()
+        Dim Folder = Path.Combine(Site.SiteFolder, "Download_Rubrique", "company-1")
+        Directory.CreateDirectory(Folder)
+        File.WriteAllText(Path.Combine(Folder, "report.txt"), "report body")
+    End Sub
+
     Private Function SendAnEmail(ByVal Subject As String, ByVal Company As String, ByVal ServerId As String) As String
         Return Browser.Post("data_access", "SendAnEmail", New With {.Sender = "agent@example.test", .Recipient = "a@example.test;b@example.test", .copyTo = "c@example.test",
             .copyCci = "d@example.test", .replyTo = "r@example.test", .Email_Object = Subject, .Body = "<p>Hello</p>", .Attach = "report.txt",
@@ -18,9 +24,6 @@ Public Class MailSmsTests
 
     <Fact>
     Public Sub SendAnEmail_DeliversThroughTheCompanyServer()
-        Dim Folder = Path.Combine(Site.SiteFolder, "Download_Rubrique", "company-1")
-        Directory.CreateDirectory(Folder)
-        File.WriteAllText(Path.Combine(Folder, "report.txt"), "report body")
         Dim Subject = "Report " & Guid.NewGuid().ToString("N")
 
         Assert.Equal("Email successfully sent.", SendAnEmail(Subject, "company-1", ""))
