@@ -2,6 +2,7 @@ Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Web
+Imports eScript_Dataccess
 
 ''' <summary>
 ''' Outils partagés : textes, fichiers, et l'état commun à toute l'application par Guid de société.
