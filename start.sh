@@ -7,7 +7,6 @@ ROOT=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
 RUN=$ROOT/.run
 SITE=$ROOT/002_eScriptRun/src
 PIDS=()
-export MONO_IOMAP=all
 
 install_missing() {
   local need=()

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Mail
-Imports System.Text
 
 ''' <summary>
 ''' Constantes et outils du service data_access : balises des textes échangés avec les scripts,
@@ -41,7 +40,7 @@ Partial Public Class data_access
     End Function
 
     Private Sub create_directory(ByVal Folder As String)
-        If Not Directory.Exists(Folder) Then Directory.CreateDirectory(Folder)
+        TextHelper.CreateFolder(Folder)
     End Sub
 
     Private Sub AddAddresses(ByVal List As MailAddressCollection, ByVal Addresses As String)

@@ -33,9 +33,7 @@ Public Module CollabServer
                 If Request.Query("id") Is Nothing Then
                     ' op=GetAllContactLists
                     Dim Lists = CType(Found("contactLists"), JArray)
-                    Dim Result = Xml(Lists)
-                    Result.Body = New JObject(New JProperty("Number", Lists.Count), New JProperty("NextPage", String.Empty), New JProperty("xmlresponse", Lists)).ToString(Newtonsoft.Json.Formatting.None)
-                    Return Result
+                    Return StandInAnswer.Json(New JObject(New JProperty("Number", Lists.Count), New JProperty("NextPage", String.Empty), New JProperty("xmlresponse", Lists)))
                 End If
                 Dim Contact = Found("contacts").FirstOrDefault(Function(c) CStr(c("ContactListID")) = Request.Query("ContactListID") AndAlso CStr(c("id")) = Request.Query("id"))
                 If Contact Is Nothing Then Return StandInAnswer.Status(404, "Not Found")
@@ -65,12 +63,9 @@ Public Module CollabServer
         Return StandInAnswer.Status(404, "Not Found")
     End Function
 
-    ''' <summary>The token for a known client and user of the tenant (form or multipart fields).</summary>
+    ''' <summary>The token for a known client and user of the tenant (form fields).</summary>
     Private Function Token(ByVal Request As StandInRequest) As StandInAnswer
-        Dim Field = Function(Name As String) As String
-                        Dim Multipart = Regex.Match(Request.Body, "name=""?" & Name & """?\r\n(?:[^\r\n]+\r\n)*\r\n([^\r\n]*)\r\n")
-                        Return If(Multipart.Success, Multipart.Groups(1).Value, Request.Form()(Name))
-                    End Function
+        Dim Field = Request.Form()
         Dim Client = Collab()("clients").FirstOrDefault(Function(c) CStr(c("client_id")) = Field("client_id") AndAlso CStr(c("client_secret")) = Field("client_secret"))
         Dim User = Collab()("users").FirstOrDefault(Function(u) CStr(u("tenant")) = Field("tenant") AndAlso CStr(u("username")) = Field("username") AndAlso CStr(u("password")) = Field("password"))
         If Client Is Nothing OrElse User Is Nothing OrElse Field("grant_type") <> "password" Then Return StandInAnswer.Status(400, "Bad Request", "{""error"":""invalid_grant""}")
