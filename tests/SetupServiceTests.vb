@@ -8,10 +8,11 @@ Public Class SetupServiceTests
     End Sub
 
     <Fact>
-    Public Sub GetRunningConfig_ListsTheAppSettings()
+    Public Sub GetRunningConfig_ListsTheAppSettingsButTheSecrets()
         Dim Answer As String = New Site().Post("setup", "GetRunningConfig")
         Assert.Contains("MeltazoRootAdmin:  " & Site.Setting("MeltazoRootAdmin") & vbCrLf, Answer)
-        Assert.Contains("syncPwd:  " & Site.Setting("syncPwd") & vbCrLf, Answer)
+        Assert.DoesNotContain(Site.Setting("syncPwd"), Answer)
+        Assert.DoesNotContain(Site.Setting("BackDB"), Answer)
     End Sub
 
     <Fact>

@@ -33,24 +33,28 @@ Public Class StatisticsFilesTests
         Assert.False(File.Exists(Path.Combine(Folder, "daily.rtv")))
     End Sub
 
-    <Fact>
-    Public Sub GetCheckSumFile_AnswersOnlyAKnownSource()
+    Private Function CheckSums(ByVal Source As String) As String
         Dim Request = CType(WebRequest.Create(Site.Root & "setup.asmx/GetCheckSumFile"), HttpWebRequest)
         Request.Method = "POST"
         Request.ContentType = "application/json"
-        Request.Headers("Source") = Site.Setting("syncPwd").Split(";"c)(1)
+        Request.Headers("Source") = Source
         Using Writer As New StreamWriter(Request.GetRequestStream())
             Writer.Write("{}")
         End Using
-        Dim Answer As String
         Using Response = Request.GetResponse(), Reader As New StreamReader(Response.GetResponseStream())
-            Answer = JObject.Parse(Reader.ReadToEnd())("d").ToString()
+            Return JObject.Parse(Reader.ReadToEnd())("d").ToString()
         End Using
+    End Function
+
+    <Fact>
+    Public Sub GetCheckSumFile_AnswersOnlyAKnownSource()
+        Dim Answer As String = CheckSums(Site.Setting("syncPwd").Split(";"c)(1))
         Dim Robots = File.ReadAllBytes(Path.Combine(Site.SiteFolder, "HTML_TEMPLATE/Init/robots.txt"))
         Dim Md5 = BitConverter.ToString(Security.Cryptography.MD5.Create().ComputeHash(Robots)).Replace("-", "")
         Assert.Contains("/Init/robots.txt|" & Md5 & "/Init/Timer_Article_Web.aspx|", Answer)
         Assert.Equal(7, Answer.Split("|"c).Length - 1)
 
         Assert.Equal("", Browser.Post("setup", "GetCheckSumFile").ToString())
+        Assert.Equal("", CheckSums(Site.Setting("syncPwd").Substring(0, 4)))
     End Sub
 End Class

@@ -35,21 +35,22 @@ Public Class WebSocketTests
     End Sub
 
     <Fact>
-    Public Sub Messages_AreRelayedByKindAndEndJobIgnored()
+    Public Sub Messages_AreRelayedByTheSendersRoleAndEndJobIgnored()
+        ' h connections are the agents listed to the admins; an m connection is an admin (isAdmin).
         Dim C = Company()
-        Dim Lines = Run($"open admin1 c={C}&h=admin-1&l=Alice", $"open admin2 c={C}&h=admin-2&l=Bea", $"open client c={C}&m=client-1&l=Carl",
-                        "send admin1 {""isAdmin"":true,""sender"":""admin-1"",""receiver"":""admin-2"",""Type_Message"":""Chat"",""MyCde"":""hello""}",
-                        "send client {""isAdmin"":false,""Guid_User"":""client-1"",""sender"":""client-1"",""Type_Message"":""Help""}",
-                        "send admin1 {""isAdmin"":true,""sender"":""admin-1"",""receiver"":""admin-2"",""Type_Message"":""X""}",
-                        "send client {""isAdmin"":false,""sender"":""client-1"",""Type_Message"":""EndJob""}").Skip(1).ToList()
+        Dim Lines = Run($"open agent1 c={C}&h=agent-1&l=Alice", $"open agent2 c={C}&h=agent-2&l=Bea", $"open admin c={C}&m=admin-1&l=Carl",
+                        "send admin {""sender"":""admin-1"",""receiver"":""agent-2"",""Type_Message"":""Chat"",""MyCde"":""hello""}",
+                        "send agent1 {""isAdmin"":true,""Guid_User"":""agent-1"",""sender"":""agent-1"",""receiver"":""agent-2"",""Type_Message"":""Help""}",
+                        "send admin {""sender"":""admin-1"",""receiver"":""agent-2"",""Type_Message"":""X""}",
+                        "send agent1 {""sender"":""agent-1"",""Type_Message"":""EndJob""}").Skip(1).ToList()
 
-        ' The admin's message updates its receiver in the admins' list, sent to each admin.
-        Assert.Equal({"admin1", "admin2"}, Lines.Take(2).Select(Function(l) l.Split(" "c)(0)))
-        Dim Sent = Lines(0).Substring(Lines(0).IndexOf("SendAdminToadmin-1@admin-2@"))
-        Assert.Contains("""Guid_User"":""admin-2"",""Login"":""Bea"",""SessionID"":"""",""isAdmin"":false,""Guid_Script"":null,""Page"":null,""Type_Message"":""Chat"",""sender"":""admin-1"",""receiver"":""admin-2""", Sent)
+        ' The admin's message updates its receiver in the agents' list, sent to each agent.
+        Assert.Equal({"agent1", "agent2"}, Lines.Take(2).Select(Function(l) l.Split(" "c)(0)))
+        Dim Sent = Lines(0).Substring(Lines(0).IndexOf("SendAdminToadmin-1@agent-2@"))
+        Assert.Contains("""Guid_User"":""agent-2"",""Login"":""Bea"",""SessionID"":"""",""isAdmin"":false,""Guid_Script"":null,""Page"":null,""Type_Message"":""Chat"",""sender"":""admin-1"",""receiver"":""agent-2""", Sent)
         Assert.Contains("""MyCde"":""hello""", Sent)
-        ' The client's message goes to the clients; X from an admin and EndJob go nowhere.
-        Assert.StartsWith("client < SendClientToclient-1@", Lines(2))
+        ' An agent's message goes to the admins, whatever admin flag it carries; X from an admin and EndJob go nowhere.
+        Assert.StartsWith("admin < SendClientToagent-1@", Lines(2))
         Assert.Equal(3, Lines.Count)
     End Sub
 
@@ -61,6 +62,10 @@ Public Class WebSocketTests
         Assert.Equal("127.0.0.1-Mozilla/", TextHelper.Users_Wait_Accept_Splitter_Lvl2(C)("user-w"))
         Run(Waiting, "close waiting")
         Assert.False(TextHelper.Users_Wait_Accept_Splitter_Lvl2(C).ContainsKey("user-w"))
+        ' Without its u parameter a waiting user is neither listed nor taken for an agent.
+        Dim D = Company()
+        Assert.Empty(Run($"open waiting c={D}&k=user-x"))
+        Assert.False(TextHelper.SocketsAdmin.ContainsKey(D))
     End Sub
 
     <Fact>

@@ -255,7 +255,8 @@ Public Class data_access
                             Return answer.JsonContent
                         ElseIf answer.ErrorCode = Code_UserNoLongerLogged Then
                             Application(GuidCx) = Nothing
-                            FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
+                            jsonResponse = FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
+                            If jsonResponse <> String.Empty Then Return "Failed to initialize Cx " & db(jsonResponse) & creator_marker_tag
                         Else
                             Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
                         End If
@@ -282,7 +283,7 @@ Public Class data_access
         Dim REQUESTS_WRITE As ArrayList = New ArrayList
         Dim PARAMS As ArrayList = New ArrayList
 
-        LOGGER.Debug("Session :" + Session("Travail").ToString)
+        LOGGER.Debug("Session :" + Session("Travail")?.ToString)
 
         'security enabled ?
         If Session("Travail") Is Nothing Or Session("Travail") = False Then
@@ -404,7 +405,7 @@ Public Class data_access
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
-                                        FillGuidCxInCaseOfNecessary(Guid_Company, CX)
+                                        If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
                                         answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
                                         updated = True
@@ -430,7 +431,7 @@ Public Class data_access
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
-                                        FillGuidCxInCaseOfNecessary(Guid_Company, CX)
+                                        If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
                                         answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
                                         updated = True
@@ -456,7 +457,7 @@ Public Class data_access
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
-                                        FillGuidCxInCaseOfNecessary(Guid_Company, CX)
+                                        If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
                                         answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
                                         updated = True
@@ -533,7 +534,7 @@ Public Class data_access
                                         Exit For
                                     ElseIf answerQuery.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
-                                        FillGuidCxInCaseOfNecessary(Guid_Company, CX)
+                                        If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
                                         answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
                                         answered = True
@@ -558,7 +559,7 @@ Public Class data_access
                                         Exit For
                                     ElseIf answerQuery.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
-                                        FillGuidCxInCaseOfNecessary(Guid_Company, CX)
+                                        If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
                                         answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
                                         answered = True
@@ -582,7 +583,7 @@ Public Class data_access
                                         Exit For
                                     ElseIf answerQuery.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
-                                        FillGuidCxInCaseOfNecessary(Guid_Company, CX)
+                                        If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
                                         answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
                                         answered = True
@@ -1182,6 +1183,12 @@ Public Class data_access
 
         Dim answer As evveLix.QueryAnswer = New evveLix.QueryAnswer
 
+        'security enabled ?
+        If Session("Travail") Is Nothing Or Session("Travail") = False Then
+            answer.ErrorCode = "@BACK@"
+            Return answer
+        End If
+
         Dim request As Net.WebRequest = Net.WebRequest.Create(WS_Url + "/" + WS_Method)
         ' Set the Method property of the request to POST.
         request.Method = "POST"
@@ -1217,12 +1224,16 @@ Public Class data_access
             ' Retrieve more information about the error
             Dim errorResponse As Net.HttpWebResponse = CType(ex.Response, HttpWebResponse)
 
-            If errorResponse IsNot Nothing And errorResponse.StatusCode <> Net.HttpStatusCode.OK Then
+            If errorResponse IsNot Nothing AndAlso errorResponse.StatusCode <> Net.HttpStatusCode.OK Then
                 answer.JsonContent = "{}"
                 answer.ErrorCode = CType(errorResponse.StatusCode, String)
                 answer.ErrorMessage = "Error code " + answer.ErrorCode + " - " + errorResponse.StatusDescription
                 Return answer
             End If
+            answer.JsonContent = "{}"
+            answer.ErrorCode = ex.Status.ToString
+            answer.ErrorMessage = "Error code " + answer.ErrorCode + " - " + ex.Message
+            Return answer
         End Try
 
         If response.StatusCode = Net.HttpStatusCode.OK Then
@@ -1375,6 +1386,7 @@ Public Class data_access
             Dim dataStreamResponse As System.IO.Stream = response.GetResponseStream()
             Dim reader As System.IO.StreamReader = New System.IO.StreamReader(dataStreamResponse)
             Dim jsonContent As String = reader.ReadToEnd()
+            response.Close()
 
             If jsonContent <> String.Empty Then
                 answer = jsonContent
@@ -1520,10 +1532,15 @@ Public Class data_access
         End Select
 
     End Function
-    <WebMethod>
+    <WebMethod(EnableSession:=True)>
     Public Function Get_URL_Content(ByVal URL As String) As String
 
         Dim answer As String = String.Empty
+
+        'security enabled ?
+        If Session("Travail") Is Nothing Or Session("Travail") = False Then
+            Return "@BACK@"
+        End If
 
         Try
 
@@ -1531,6 +1548,7 @@ Public Class data_access
             Dim response As System.Net.WebResponse = request.GetResponse()
             Dim reader As New System.IO.StreamReader(response.GetResponseStream())
             Dim ResponseContent As String = reader.ReadToEnd()
+            response.Close()
 
             answer = ResponseContent.ToString
 
@@ -2144,6 +2162,8 @@ Public Class data_access
 
         Try
 
+            Dim companyFolder As String = Server.MapPath(save_description) + file_product + guid_company + "/"
+            If Not setup.IsUnderFolder(Server.MapPath(save_description) + file_product, companyFolder) OrElse Not setup.IsUnderFolder(companyFolder, companyFolder + guid_script + statistic_file) Then Return String.Empty
             create_directory(Server.MapPath(save_description) + file_product + guid_company + "/")
 
             'create file for the guid_script

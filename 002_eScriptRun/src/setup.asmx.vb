@@ -39,6 +39,7 @@ Public Class setup
         Dim ret As String = String.Empty
         Dim s As String
         For Each s In mysetting.AllKeys
+            If s = "syncPwd" Or s = Ctes.KEY_BACK_DB Then Continue For
             ret &= s & ":  " & mysetting(s) & vbCrLf
         Next
 
@@ -71,7 +72,7 @@ Public Class setup
 
             Dim MailingSecretPwd As String = ConfigurationManager.AppSettings("syncPwd")
 
-            If String.IsNullOrEmpty(headers) OrElse MailingSecretPwd.IndexOf(headers) < 0 Then
+            If String.IsNullOrEmpty(headers) OrElse Array.IndexOf(MailingSecretPwd.Split(";"c), headers) < 0 Then
                 MyLog.Error("SECURITY INVALIDE SOURCE IP:" & headers & " is not an accepted source")
                 Return String.Empty
             End If
@@ -163,7 +164,7 @@ Public Class setup
                     localdescription.Nixxis_Pwd = MyListCx(i).Cx_Pwd
                     res = MyNIXIS.InitCX(localdescription)
                     res.Designation = MyListCx(i).Designation
-                    res.Plugin = MyListCx(i).Access_Plugin
+                    res.Plugin = Ctes.PLUGIN_CX_NIXXIS
                     If res.ErrorCode = String.Empty Then
                         Dim thearray As New ArrayList
                         thearray.Add(res.Plugin)
@@ -186,7 +187,7 @@ Public Class setup
                     localdescription.Extra_Fields = MyListCx(i).Path_Sentence ' deal with extra fields
                     res = plug_ICR.InitCX(localdescription)
                     res.Designation = MyListCx(i).Designation
-                    res.Plugin = MyListCx(i).Access_Plugin
+                    res.Plugin = Ctes.PLUGIN_CX_ICR
                     If res.ErrorCode = String.Empty Then
                         Dim thearray As New ArrayList
                         thearray.Add(res.Plugin)
@@ -219,7 +220,7 @@ Public Class setup
                     localdescription.Collab_ContactListID = CInt(Val(Iammore(3)))
                     res = plug_Collab.InitCX(localdescription)
                     res.Designation = MyListCx(i).Designation
-                    res.Plugin = MyListCx(i).Access_Plugin
+                    res.Plugin = Ctes.PLUGIN_CX_COLLAB
                     If res.ErrorCode = String.Empty Then
                         Dim thearray As New ArrayList
                         thearray.Add(res.Plugin)
@@ -885,6 +886,7 @@ Public Class setup
                     Catch
                     End Try
                 End Using
+                conn.Dispose()
                 Dim theresult2 As QueryAnswer
                 theresult2 = MYSQL.InsertData(Application(token)(1), TableName, Match, Separator, Header, Guid_Company, fname)
                 If theresult2.ErrorCode = String.Empty Then
@@ -901,7 +903,7 @@ Public Class setup
     End Function
 
 
-    Private Function IsUnderFolder(ByVal baseFolder As String, ByVal candidate As String) As Boolean
+    Friend Shared Function IsUnderFolder(ByVal baseFolder As String, ByVal candidate As String) As Boolean
         Try
             Dim root As String = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
             Return Path.GetFullPath(candidate).StartsWith(root, StringComparison.OrdinalIgnoreCase)
@@ -912,7 +914,7 @@ Public Class setup
 
     Public Function CheckCX(ByVal MyCX As String, ByVal Plugin As CxConfiguration) As String
         Dim connection As New System.Data.SqlClient.SqlConnection
-        connection.ConnectionString = MyCX & ";Connection_Timeout=5"
+        connection.ConnectionString = MyCX & ";Connection Timeout=5"
         Try
             connection.Open()
         Catch ex As Exception

@@ -65,6 +65,7 @@ Public Class TestWebSocketHandler
                     Key = guid_user
                     Exit Sub
                 Catch
+                    Exit Sub
                 End Try
             Else
                 Exit Sub
@@ -104,7 +105,7 @@ Public Class TestWebSocketHandler
                         Else
                             For Each _user In CurrentSocket.ListSocket
                                 If _user.WebSocketContext.QueryString.Get("h") = Me.WebSocketContext.QueryString.Get("h") Then
-                                    CurrentSocket.ListSocket.Remove(Me)
+                                    CurrentSocket.ListSocket.Remove(_user)
                                     CurrentSocket.ListSocket.Add(Me)
                                     Exit Sub
                                 End If
@@ -165,7 +166,7 @@ Public Class TestWebSocketHandler
 
                             For Each _user In CurrentSocket.ListSocket
                                 If _user.WebSocketContext.QueryString.Get("m") = Me.WebSocketContext.QueryString.Get("m") Then
-                                    CurrentSocket.ListSocket.Remove(Me)
+                                    CurrentSocket.ListSocket.Remove(_user)
                                     CurrentSocket.ListSocket.Add(Me)
                                     Exit Sub
                                 End If
@@ -212,6 +213,7 @@ Public Class TestWebSocketHandler
         Dim serializer As New JavaScriptSerializer
         Dim user As USERS_ESCRIPT_RUN
         user = serializer.Deserialize(Of USERS_ESCRIPT_RUN)(UserJson)
+        user.isAdmin = Not String.IsNullOrEmpty(Me.WebSocketContext.QueryString.Get("m"))
 
         Try
 
@@ -300,6 +302,7 @@ Public Class TestWebSocketHandler
 
         Dim CurrentSocket As SOCKETS
         Dim UserDeleted As Boolean = False
+        If Guid_Company Is Nothing Then Exit Sub
 
 
         If isWaitingAccept = True Then
