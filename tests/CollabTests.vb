@@ -38,11 +38,12 @@ Public Class CollabTests
     Public Sub ReadWrite_ReadsAContactAndWritesToTheIdTheCallNames()
         Dim Read = ReadWrite("{""cx-collab"":{""[SYSTEMCOLLABID].1.10"":{""FirstName"":"""",""Phone"":""""}}}", "")
         Assert.Equal("Cx cx-collab - query [SYSTEMCOLLABID].1.10 - answer : {""Data_Collab"":[" & vbTab & vbTab & vbTab & vbTab & "{""Name"": ""FirstName"", ""Value"": ""Ann""}," &
-                     vbTab & vbTab & vbTab & vbTab & "{""Name"": ""Phone"", ""Value"": ""0102030405""}}]}.", Read)
+                     vbTab & vbTab & vbTab & vbTab & "{""Name"": ""Phone"", ""Value"": ""0102030405""}]}.", Read)
         ' The hidden string between the id and the key value is empty here, so the update names contact 55.
         Dim Written = ReadWrite("", "{""cx-collab"":{""[SYSTEMCOLLABID].1.10"":{""Phone"":""0999""}}}")
         Assert.StartsWith("An error occured : J29u6. - Error [J29u6]: The remote server returned an error: (404) Not Found.", Written)
         Assert.Contains("&ContactListID=10&id=55&ContactListCol=SYSTEMCOLLABID&", Written)
+        Assert.Contains("{""DataToSave"":{""Phone"":""0999"",", Written)
     End Sub
 
     <Fact>

@@ -35,7 +35,7 @@ Public Class DataAccessMariaDbTests
     Public Sub SearchQuery_FindsRowsLikeAValue()
         CreateTable("da_search")
         Dim Found = Browser.Post("data_access", "SearchQuery", New With {.From = "test", .GuidCx = "cx-maria", .Table = "da_search",
-                                 .Search = "[{""Search"":""city"",""Column"":""ari""}]", .Guid_Company = "company-1"}).ToString()
+                                 .Search = "[{""Search"":""ari"",""Column"":""city""}]", .Guid_Company = "company-1"}).ToString()
         Assert.Equal("Paris", JArray.Parse(Found).Single()("city").ToString())
     End Sub
 

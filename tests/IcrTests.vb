@@ -28,6 +28,7 @@ Public Class IcrTests
         Assert.Matches("<ERROR_CODE>ErrorToken</ERROR_CODE>.*<STATUS>KO</STATUS>", Answers(1))
 
         Dim Schematic = Browser.Post("setup", "GetDBSchematic", New With {.token = Site.Token(Answers(0))}).ToString()
+        Assert.StartsWith("<VIEW:Tables_in_:dbConnection>NAME:c_id", Schematic)
         Assert.Contains("<VIEW:Tables_in_:dbConnection>NAME:c_firstname" & vbCr & "DBTYPE:STRING" & vbCr & "SIZE:40" & vbCr & "</VIEW>", Schematic)
         Assert.Contains("<VIEW:Tables_in_:dbConnection>NAME:c_score" & vbCr & "DBTYPE:DOUBLE" & vbCr & "SIZE:" & vbCr & "</VIEW>", Schematic)
         Assert.Contains("<VIEW:Views_in_:dbView>NAME:v_fullname" & vbCr & "DBTYPE:STRING" & vbCr & "SIZE:81", Schematic)
@@ -36,10 +37,10 @@ Public Class IcrTests
     <Fact>
     Public Sub AddCustomerICR_StoresTheCustomerAndGivesItsId()
         Dim Name = "Zoe" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim Answer = Browser.Post("data_access", "AddCustomerICR", New With {Name, .FLname = "Lenoir", .GuidCx = "cx-icr", .Guid_Company = "company-1", .CampaignId = "7"}).ToString()
+        Dim Answer = Browser.Post("data_access", "AddCustomerICR", New With {Name, .FLname = "O'Neil & Fils", .GuidCx = "cx-icr", .Guid_Company = "company-1", .CampaignId = "7"}).ToString()
         Dim Saved = JArray.Parse(Regex.Match(Answer, "(?s)^The customer has been added - (.*)@ESCRIPTRUN@$").Groups(1).Value).Single()
         Assert.Equal(Name, Saved("c_firstname").ToString())
-        Assert.Equal("Lenoir", Read(Saved("c_id").ToString())("c_lastname").ToString())
+        Assert.Equal("O'Neil & Fils", Read(Saved("c_id").ToString())("c_lastname").ToString())
 
         Assert.Equal("Wrong parameters", Browser.Post("data_access", "AddCustomerICR", New With {.Name = "", .FLname = "Lenoir", .GuidCx = "cx-icr", .Guid_Company = "company-1", .CampaignId = "7"}).ToString())
     End Sub
@@ -47,7 +48,7 @@ Public Class IcrTests
     <Fact>
     Public Sub ReadWrite_ReadsUpdatesAndCreatesRecords()
         Assert.Equal("Martin", Read("1001")("c_lastname").ToString())
-        Dim First = "Anna" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim First = "D'Anna" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Assert.Equal("The record for Cx cx-icr of table dbConnection has been updated.", ReadWrite("", "{""cx-icr"":{""dbConnection"":{""c_firstname"":""'" & First & "'""}}}", "1001"))
         Assert.Equal(First, Read("1001")("c_firstname").ToString())
 

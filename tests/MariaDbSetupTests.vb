@@ -79,7 +79,7 @@ Public Class MariaDbSetupTests
         Dim Browser As New Site()
         Dim Token = Browser.ConnectMariaDB("cx-script")
         Browser.Exec(Token, "DROP TABLE IF EXISTS script_log", "GO", "CREATE TABLE script_log (id INT)", "GO")
-        Dim Script = String.Join(vbLf, "-- two inserts", "INSERT INTO script_log VALUES (1)", "GO", "", "INSERT INTO script_log VALUES (2)", "GO")
+        Dim Script = String.Join(vbLf, "-- two inserts", "INSERT INTO script_log", "VALUES (1)", "GO", "", "INSERT INTO script_log VALUES (2)", "GO")
 
         Assert.Equal("{}", Browser.Post("setup", "CheckExecSqlScript", New With {.token = Token, .Script = Script, .Exec = False}).ToString())
         Assert.Equal(0, CInt(Json(Browser.Post("setup", "GetNbRows", New With {.token = Token, .Table_Name = "script_log"}))(0)("nbrows")))
@@ -127,8 +127,7 @@ Public Class MariaDbSetupTests
         Browser.Exec(Token, "DROP TABLE IF EXISTS loaded_people", "GO", "CREATE TABLE loaded_people (id INT, name VARCHAR(20))", "GO")
         Dim Folder = Path.Combine(Site.SiteFolder, "Download_Rubrique", "company-insert")
         Directory.CreateDirectory(Folder)
-        ' The loader ends lines at CR.
-        File.WriteAllText(Path.Combine(Folder, "people.csv"), "id;name" & vbCr & "10;Carl" & vbCr & "11;Dora" & vbCr)
+        File.WriteAllText(Path.Combine(Folder, "people.csv"), "id;name" & vbCrLf & "10;Carl" & vbCrLf & "11;Dora" & vbCrLf)
 
         Dim Load = New With {.token = Token, .TableName = "loaded_people", .Match = "id;id@name;name@", .FileName = "people.csv", .Separator = ";", .Header = True, .Guid_Company = "company-insert"}
         Assert.Equal("", Browser.Post("setup", "InsertData", Load).ToString())

@@ -28,14 +28,15 @@ Public Class NixxisTests
 
         Dim Schematic = Browser.Post("setup", "GetDBSchematic", New With {.token = Site.Token(Answers(0))}).ToString()
         Assert.Contains("{""TableDes"":""Customers of the campaign"",""TableName"":""Customers"",""ColumnName"":""City"",""DefaultValue"":"""",""IsNullable"":""YES"",""DataType"":""nvarchar"",""MaxLength"":""40""}", Schematic)
-        Assert.Contains("""TableName"":""Calls"",""ColumnName"":""Outcome""", Schematic)
+        Assert.Contains(JObject.Parse(Schematic)("AllTables")("Table"), Function(c) c("TableName").ToString() = "Calls" AndAlso c("ColumnName").ToString() = "Outcome")
     End Sub
 
     <Fact>
     Public Sub SearchQuery_AnswersTheMatchingRows()
-        Dim Answer = Browser.Post("data_access", "SearchQuery", New With {.From = "test", .GuidCx = "cx-nixxis", .Table = "Customers",
-                                  .Search = "[{""Column"":""Name"",""MATCH"":""%Martin""},{""Column"":""City""}]", .Guid_Company = "company-1"}).ToString()
-        Assert.Equal("{{""Name"":""Ann Martin"",""City"":""Paris""}],""Table"":[""Name"",""City""}", Answer)
+        Dim Search = Function(Criteria As String) Browser.Post("data_access", "SearchQuery", New With {.From = "test", .GuidCx = "cx-nixxis", .Table = "Customers",
+                                                                .Search = Criteria, .Guid_Company = "company-1"}).ToString()
+        Assert.Equal("{{""Name"":""Ann Martin"",""City"":""Paris""}],""Table"":[""Name"",""City""}", Search("[{""Column"":""Name"",""MATCH"":""%Martin""},{""Column"":""City""}]"))
+        Assert.Equal("{{""Name"":""Duval & Fils""}],""Table"":[""Name""}", Search("[{""Column"":""Name"",""MATCH"":""%& Fils""}]"))
     End Sub
 
     <Fact>

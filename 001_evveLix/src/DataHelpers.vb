@@ -107,9 +107,8 @@ Friend Module DataHelpers
     Public Function TestConnection(ByVal strConn As String) As String
         Dim cnn As New SqlConnection
 
-        ' strConn must end with a semicolon so timeout=10 forms its own key, capping Open at 10
-        ' seconds.
-        cnn.ConnectionString = strConn + "timeout=10"
+        ' timeout=10 forms its own key, capping Open at 10 seconds.
+        cnn.ConnectionString = strConn.TrimEnd(";"c) + ";timeout=10"
 
         Try
             cnn.Open()

@@ -355,6 +355,7 @@ Public Class PluginCollab
             Dim receiveStream As Stream = l_SP_response.GetResponseStream()
             Dim readStream As StreamReader = New StreamReader(receiveStream)
             Dim ResultRead As String = readStream.ReadToEnd()
+            l_SP_response.Close()
 
             If ResultRead <> String.Empty Then
 
@@ -449,6 +450,7 @@ Public Class PluginCollab
                     Dim Stream_ReceiveStream As Stream = response.GetResponseStream()
                     Dim ReaderStreamRead As StreamReader = New StreamReader(Stream_ReceiveStream)
                     l_Full_System_Table_Name = ReaderStreamRead.ReadToEnd()
+                    response.Close()
 
                     If l_Full_System_Table_Name <> String.Empty Then
                         log4net.LogManager.GetLogger("DataAccess").Error("[" & l_Full_System_Table_Name)
@@ -501,6 +503,8 @@ Public Class PluginCollab
                             End If
                         Next
 
+                    Else
+                        xourl = String.Empty
                     End If
 
                 Loop While xourl <> String.Empty
@@ -638,12 +642,12 @@ Public Class PluginCollab
 
                     Next
 
-                    l_ColumnsName &= """" & l_Col_Name & ";"
+                    l_ColumnsName &= """" & l_Col_Name & ""","
 
                     If l_Col_Value = String.Empty Then
-                        l_ColumnsValue &= """" & l_Col_Name & ":"
+                        l_ColumnsValue &= """" & l_Col_Name & """:null,"
                     Else
-                        l_ColumnsValue &= """" & l_Col_Name & ":[" & l_Col_Value & "],"
+                        l_ColumnsValue &= """" & l_Col_Name & """:[" & l_Col_Value & "],"
                     End If
 
                 Next
@@ -658,11 +662,11 @@ Public Class PluginCollab
             Dim l_SP_req As WebRequest = WebRequest.Create(CX.URI & "/query")
             l_SP_req.Method = "POST"
             l_SP_req.Headers("Authorization") = "Bearer " & CX.Token
-            l_SP_req.Headers("accept-encoding") = "gzip, deflate, br"
+            CType(l_SP_req, HttpWebRequest).AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
             l_SP_req.ContentType = "application/json"
             Dim l_cHttpWebRequest As HttpWebRequest = l_SP_req
 
-            Dim postParams As String = " {""searchRequest"": {""LogicalName"": """ & Table & """, ""Query"": " & l_ColumnsValue & ", ""Rows"": 100, ""ReturnFields"": " & l_ColumnsName & ", ""Asc"": true, ""SortField"": null, ""FPRelativeUrl"": ""/"", ""AllAllowed"": false, ""WriteAllowed"": true } }"
+            Dim postParams As String = " {""searchRequest"": {""LogicalName"": """ & Table & """, ""Query"": " & l_ColumnsValue & ", ""Rows"": 100, ""ReturnFields"": [" & l_ColumnsName & "], ""Asc"": true, ""SortField"": null, ""FPRelativeUrl"": ""/"", ""AllAllowed"": false, ""WriteAllowed"": true } }"
 
             Dim byteArray As Byte() = Encoding.UTF8.GetBytes(postParams)
 
@@ -840,7 +844,7 @@ Public Class PluginCollab
                         Try
                             Dim l_Result As JObject = CType(JObject.Parse(l_Json_WS.ToString).SelectToken(l_ColumnName), JObject)
                             Dim l_LastValue As String = CStr(JObject.Parse(l_Result.ToString).SelectToken("Value"))
-                            l_ColumnsName &= vbTab & vbTab & vbTab & vbTab & "{""Name"": """ & l_ColumnName & """, ""Value"": """ & l_LastValue & """},"
+                            l_ColumnsName &= vbTab & vbTab & vbTab & vbTab & "{""Name"": """ & l_ColumnName & """, ""Value"": " & Newtonsoft.Json.JsonConvert.ToString(If(l_LastValue, String.Empty)) & "},"
                         Catch
 
                         End Try
@@ -849,7 +853,7 @@ Public Class PluginCollab
 
                     l_ColumnsName = DataHelpers.RemoveSuffix(l_ColumnsName, ",")
 
-                    answer.JsonContent &= l_ColumnsName & "}]}"
+                    answer.JsonContent &= l_ColumnsName & "]}"
 
 
                 Else
@@ -952,7 +956,7 @@ Public Class PluginCollab
                     data_In_Source = Replace(data_In_Source, "&nbsp", " ")
                     data_In_Source = Replace(data_In_Source, StringResourceCache.GetString(-1393089132), StringResourceCache.GetString(-1393089124))
 
-                    data_In &= """" & col.ColumnName.ToString & """:""" & col.ColumnName.ToString & """:""" & data_In_Source & Chr(34) & ","
+                    data_In &= """" & col.ColumnName.ToString & """:""" & data_In_Source & Chr(34) & ","
 
                     data_In += StringResourceCache.GetString(-1393089203)
                     data_In += StringResourceCache.GetString(-1393089184)

@@ -133,7 +133,9 @@ Public Class PluginICR
 				Dim receiveStream As System.IO.Stream = response.GetResponseStream
 				Dim readStream As System.IO.StreamReader = New System.IO.StreamReader(receiveStream)
 				Dim aJson As String = readStream.ReadToEnd
+				response.Close()
 				If aJson <> String.Empty Then
+					TCX.JsonContent = String.Empty
 					Dim j As JObject = JObject.Parse(aJson)
 					Dim TempInfo As Array
 					Dim DBComa As String = String.Empty
@@ -210,11 +212,11 @@ Public Class PluginICR
 							F_value = obj.Value
 						End If
 					Next
-					ContentParameter &= "'" & F_name & "="
+					ContentParameter &= "'" & EscapeFormValue(F_name) & "="
 					If F_value = String.Empty Then
-						ContentWhere &= "'" & F_name & ","
+						ContentWhere &= "'" & EscapeFormValue(F_name) & ","
 					Else
-						ContentWhere &= "'" & F_name & " LIKE " & F_value & ","
+						ContentWhere &= "'" & EscapeFormValue(F_name) & " LIKE " & EscapeFormValue(F_value) & ","
 					End If
 				Next
 			End If
@@ -225,7 +227,7 @@ Public Class PluginICR
 			Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(CX.URI & "/data/find")
 			request.Method = "POST"
 			request.Headers.Item("Authorization") = "Bearer " & CX.Token
-			request.Headers.Item("Accept") = "text/plain"
+			CType(request, System.Net.HttpWebRequest).Accept = "text/plain"
 			request.ContentType = ("application/json")
 			Dim http As System.Net.HttpWebRequest = request
 			Dim body As String = "&table=" & Table & "&skip=0&take=0&extra=" & ContentWhere & "&extra2=" & ContentParameter & "&extra3="
@@ -371,14 +373,14 @@ Public Class PluginICR
 					Comillaise = Replace(Comillaise, Chr(249), Chr(151))
 					Comillaise = Replace(Comillaise, Chr(228), Chr(132))
 					Comillaise = Replace(Comillaise, Chr(235), Chr(137))
-					Comillaise = Replace(Comillaise, Chr(239), Chr(132))
+					Comillaise = Replace(Comillaise, Chr(239), Chr(139))
 					Comillaise = Replace(Comillaise, Chr(246), Chr(148))
 					Comillaise = Replace(Comillaise, Chr(252), Chr(129))
 					Comillaise = Replace(Comillaise, Chr(34), Chr(131))
-					Query &= Chr(34) & ACOLUMN.ColumnName.ToString & "':" & Comillaise & ","
+					Query &= Chr(34) & ACOLUMN.ColumnName.ToString & Chr(34) & ":" & Chr(34) & EscapeFormValue(Comillaise) & Chr(34) & ","
 				Next
 				Query = DataHelpers.RemoveSuffix(Query, ",")
-				Query &= "]"
+				Query &= "}]"
 				Dim body As String = Query
 				Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(body)
 				request.ContentLength = byteData.Length
@@ -454,14 +456,14 @@ Public Class PluginICR
 					Comillaise = Replace(Comillaise, Chr(249), Chr(151))
 					Comillaise = Replace(Comillaise, Chr(228), Chr(132))
 					Comillaise = Replace(Comillaise, Chr(235), Chr(137))
-					Comillaise = Replace(Comillaise, Chr(239), Chr(132))
+					Comillaise = Replace(Comillaise, Chr(239), Chr(139))
 					Comillaise = Replace(Comillaise, Chr(246), Chr(148))
 					Comillaise = Replace(Comillaise, Chr(252), Chr(129))
 					Comillaise = Replace(Comillaise, Chr(34), Chr(131))
-					Query &= Chr(34) & ACOLUMN.ColumnName.ToString & "':" & Comillaise & ","
+					Query &= Chr(34) & ACOLUMN.ColumnName.ToString & Chr(34) & ":" & Chr(34) & EscapeFormValue(Comillaise) & Chr(34) & ","
 				Next
 				Query = DataHelpers.RemoveSuffix(Query, ",")
-				Query &= "]"
+				Query &= "}]"
 				Dim body As String = Query
 				Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(body)
 				request.ContentLength = byteData.Length
@@ -511,7 +513,7 @@ Public Class PluginICR
 		Name = Replace(Name, Chr(249), Chr(151))
 		Name = Replace(Name, Chr(228), Chr(132))
 		Name = Replace(Name, Chr(235), Chr(137))
-		Name = Replace(Name, Chr(239), Chr(132))
+		Name = Replace(Name, Chr(239), Chr(139))
 		Name = Replace(Name, Chr(246), Chr(148))
 		Name = Replace(Name, Chr(252), Chr(129))
 		Name = Replace(Name, Chr(34), Chr(131))
@@ -520,7 +522,7 @@ Public Class PluginICR
 		FLname = Replace(FLname, Chr(249), Chr(151))
 		FLname = Replace(FLname, Chr(228), Chr(132))
 		FLname = Replace(FLname, Chr(235), Chr(137))
-		FLname = Replace(FLname, Chr(239), Chr(132))
+		FLname = Replace(FLname, Chr(239), Chr(139))
 		FLname = Replace(FLname, Chr(246), Chr(148))
 		FLname = Replace(FLname, Chr(252), Chr(129))
 		FLname = Replace(FLname, Chr(34), Chr(131))
@@ -534,7 +536,7 @@ Public Class PluginICR
 			request.Method = "POST"
 			request.Headers.Item("Authorization") = "Bearer " & CX.Token
 			request.ContentType = ("application/json")
-			Dim Query As String = "&f_Records=[{c_id:'" & temp_ID & "',c_lid:" & CampaignId & ",c_firstname:'" & Name & "',c_lastname:'" & FLname & "'}]"
+			Dim Query As String = "&f_Records=[{c_id:'" & temp_ID & "',c_lid:" & CampaignId & ",c_firstname:'" & EscapeFormValue(Name) & "',c_lastname:'" & EscapeFormValue(FLname) & "'}]"
 			Dim body As String = Query
 			Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(body)
 			request.ContentLength = byteData.Length
@@ -581,5 +583,10 @@ Public Class PluginICR
 		End Try
 
 		Return acX
+	End Function
+
+	''' <summary>A value put between quotes in a form field of the server: backslash and quote escaped, and the form's own signs (% &amp; +) encoded.</summary>
+	Private Shared Function EscapeFormValue(ByVal Value As String) As String
+		Return Value.Replace("\", "\\").Replace("'", "\'").Replace("%", "%25").Replace("&", "%26").Replace("+", "%2B")
 	End Function
 End Class

@@ -332,7 +332,7 @@ Public Class PluginMySQL
 
                 datareader = New MySqlDataAdapter
 
-                Dim request As String = "SELECT * from information_schema.columns where table_name='" & Table_Name & "' AND column_key='PRI';"
+                Dim request As String = "SELECT * from information_schema.columns where table_name='" & Table_Name & "' AND column_key='PRI' AND table_schema=DATABASE();"
 
                 cmd = cn.CreateCommand()
 
@@ -508,14 +508,15 @@ Public Class PluginMySQL
             'V4.0.1.0 / Ajout Req error if table exists CF cs
             Request = DataHelpers.CollapseWhitespace(Request)
             Dim mydatatable As New DataTable
-            Dim Cxmysql As New MySqlConnection
-            Cxmysql.ConnectionString = CX.ConnectionString 'Connexion Cx
-            Using sqlAdapter As New MySqlDataAdapter(Request, Cxmysql)
-                Using sqlComm As New MySqlCommand(Request)
-                    sqlComm.Connection = Cxmysql
-                    Cxmysql.Open()
-                    sqlComm.ExecuteNonQuery()
-                    Cxmysql.Close()
+            Using Cxmysql As New MySqlConnection
+                Cxmysql.ConnectionString = CX.ConnectionString 'Connexion Cx
+                Using sqlAdapter As New MySqlDataAdapter(Request, Cxmysql)
+                    Using sqlComm As New MySqlCommand(Request)
+                        sqlComm.Connection = Cxmysql
+                        Cxmysql.Open()
+                        sqlComm.ExecuteNonQuery()
+                        Cxmysql.Close()
+                    End Using
                 End Using
             End Using
             Answer.JsonContent = String.Empty
@@ -551,14 +552,15 @@ Public Class PluginMySQL
 
             Request = "DROP TABLE " & Table_Name
             Request = DataHelpers.CollapseWhitespace(Request)
-            Dim Cxmysql As New MySqlConnection
-            Cxmysql.ConnectionString = CX.ConnectionString 'Connexion Cx
-            Using sqlAdapter As New MySqlDataAdapter(Request, Cxmysql)
-                Using sqlComm As New MySqlCommand(Request)
-                    sqlComm.Connection = Cxmysql
-                    Cxmysql.Open()
-                    sqlComm.ExecuteNonQuery()
-                    Cxmysql.Close()
+            Using Cxmysql As New MySqlConnection
+                Cxmysql.ConnectionString = CX.ConnectionString 'Connexion Cx
+                Using sqlAdapter As New MySqlDataAdapter(Request, Cxmysql)
+                    Using sqlComm As New MySqlCommand(Request)
+                        sqlComm.Connection = Cxmysql
+                        Cxmysql.Open()
+                        sqlComm.ExecuteNonQuery()
+                        Cxmysql.Close()
+                    End Using
                 End Using
             End Using
 
@@ -651,6 +653,7 @@ Public Class PluginMySQL
                 cmd.ExecuteNonQuery()
                 cmd.Connection.Close()
             Catch ex As Exception
+                cmd.Connection.Close()
                 Answer.JsonContent = "{}"
                 Answer.ErrorCode = "1034"
                 Answer.ErrorMessage = "Error:" & Answer.ErrorCode & ">" & ex.Message
@@ -750,7 +753,7 @@ Public Class PluginMySQL
                 If Trim(CurLine).ToUpper() = "GO" Then 'basic cmd mode Enter
                     ScriptComp = ScriptComp & ";"
                 Else
-                    ScriptComp = ScriptComp & CurLine
+                    ScriptComp = ScriptComp & CurLine & " "
                 End If
             Next
 
@@ -786,6 +789,7 @@ Public Class PluginMySQL
                 Answer.ErrorMessage = "Error:" & Answer.ErrorCode & ">" & ex.Message
             Finally
                 sCommand.Dispose()
+                MysqlCX.Dispose()
             End Try
 
 
@@ -937,7 +941,8 @@ Public Class PluginMySQL
                     Separator = vbTab
                 End If
                 loader.FieldTerminator = Separator
-                loader.LineTerminator = vbCr
+                Dim FileContent As String = File.ReadAllText(Path)
+                loader.LineTerminator = If(FileContent.Contains(vbCrLf), vbCrLf, If(FileContent.Contains(vbLf), vbLf, vbCr))
 
                 loader.FileName = Path
                 If Header = True Then loader.NumberOfLinesToSkip = 1
@@ -1119,14 +1124,14 @@ Public Class PluginMySQL
                             c = CStr(item.Value)
                         End If
                     Next
-                    Dim qs As String = QuoteIdentifier(s)
+                    Dim qs As String = QuoteIdentifier(c)
                     col = col & qs & ","
-                    If c = String.Empty Then
+                    If s = String.Empty Then
                         srch = srch & "(" & qs & " IS NOT NULL) OR"
                     Else
                         Dim pName As String = "@srch" & srchParams.Count.ToString()
                         srch = srch & "(" & qs & " LIKE " & pName & ") OR"
-                        srchParams.Add(New MySqlParameter(pName, "%" & c & "%"))
+                        srchParams.Add(New MySqlParameter(pName, "%" & s & "%"))
                     End If
                 Next
             End If

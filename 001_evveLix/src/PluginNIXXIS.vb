@@ -165,6 +165,7 @@ Public Class PluginNIXXIS
             Dim wsrrs As New StreamReader(WS)
 
             Dim Output As String = wsrrs.ReadToEnd
+            WR.Close()
             Dim JS As JArray = JArray.Parse(Output)
 
             Answer.Tables = JS.Count
@@ -207,6 +208,7 @@ Public Class PluginNIXXIS
             Dim wsrrs As New StreamReader(WS)
 
             Dim Output As String = wsrrs.ReadToEnd
+            WR.Close()
 
             If Not Output = String.Empty Then
                 Dim TableList As List(Of TableDescription)
@@ -214,7 +216,7 @@ Public Class PluginNIXXIS
 
                 TableListJson = New JavaScriptSerializer()
                 TableList = TableListJson.Deserialize(Of List(Of TableDescription))(Output)
-                Answer.JsonContent = "{""AllTables"":{""Table"":"
+                Answer.JsonContent = "{""AllTables"":{""Table"":["
                 For Each Item In TableList
 
                     Dim ColumnList As List(Of ColumnDescription)
@@ -237,6 +239,7 @@ Public Class PluginNIXXIS
                         wsrrs = New StreamReader(WS)
 
                         Output = wsrrs.ReadToEnd
+                        WR.Close()
 
                         If Not Output = String.Empty Then
 
@@ -324,11 +327,11 @@ Public Class PluginNIXXIS
 
 
 
-                    outputfields &= "'" & _Column & "]"""
+                    outputfields &= "'" & _Column & "]"","
                     If _Value = String.Empty Then
-                        sql &= "'" & _Column & "]"" is Not null"
+                        sql &= "'" & _Column & "]"" is Not null,"
                     Else
-                        sql &= "'" & _Column & "]"" Like """ & _Value & """"
+                        sql &= "'" & _Column & "]"" Like """ & _Value & ""","
                     End If
 
                 Next
@@ -351,7 +354,7 @@ Public Class PluginNIXXIS
 
             request.ContentType = "application/x-www-form-urlencoded"
 
-            Dim strPost As String = "tableName=" & Table & "&inputfields=" & sql & "&outputfields=" & outputfields & " "
+            Dim strPost As String = "tableName=" & Uri.EscapeDataString(Table) & "&inputfields=" & Uri.EscapeDataString(sql) & "&outputfields=" & Uri.EscapeDataString(outputfields) & " "
 
 
             Dim buffer As Byte() = System.Text.Encoding.UTF8.GetBytes(strPost)

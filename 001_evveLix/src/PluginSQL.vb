@@ -359,7 +359,7 @@ Public Class PluginSQL
             STR_SQL_Request &= "[ID] [int] IDENTITY(1, 1),"
 
             'Add de l'audit
-            STR_SQL_Request &= "CONSTRAINT [PK_" & NewTableName & "] Primary Key  ([ID], [ValidityEndDate], [ValidityStartDate])"
+            STR_SQL_Request &= "[ValidityStartDate] [datetime] NOT NULL DEFAULT GETDATE(), [ValidityEndDate] [datetime] NOT NULL DEFAULT '99991231',"
 
             'Décomposition des données à insérer
             '_ITEM_;_ENTITY_;_FIELDS_;_TYPE_;_DEFAULT_VALUE_;
@@ -413,7 +413,7 @@ Public Class PluginSQL
             End If
 
             STR_SQL_Request &= sqlFkeyString
-            STR_SQL_Request &= ")"
+            If sqlFkeyString <> String.Empty Then STR_SQL_Request &= ")"
 
             STR_SQL_Request = DataHelpers.CollapseWhitespace(STR_SQL_Request)
 
@@ -448,9 +448,6 @@ Public Class PluginSQL
             Table_Name = EscapeBracketed(Table_Name)
 
             STR_SQL_Request = "DROP TABLE [" & Table_Name & "]"
-            STR_SQL_Request &= "[ID] [int] IDENTITY(1, 1),"
-            STR_SQL_Request &= StringResourceCache.GetString(-1393095096) & Table_Name & " COLLATE SQL_Latin1_General_CP1_CI_AS "
-            STR_SQL_Request &= ")"
             STR_SQL_Request = DataHelpers.CollapseWhitespace(STR_SQL_Request)
 
             Dim Connection As New SqlClient.SqlConnection
@@ -501,7 +498,7 @@ Public Class PluginSQL
                         STR_SQL_Request &= "ALTER TABLE [" & Table_Name & "] ADD DEFAULT (" & aColumn.ColumnDefault & ") FOR [" & Column_Name & "]"
                     End If
                 ElseIf aColumn.ColumnAction = "Delete" Then
-                    STR_SQL_Request &= "ALTER TABLE [" & Table_Name & "] DROP CONSTRAINT [" & Column_Name & "]"
+                    STR_SQL_Request &= "ALTER TABLE [" & Table_Name & "] DROP COLUMN [" & Column_Name & "]"
                 ElseIf aColumn.ColumnAction = "Update" Then
                     STR_SQL_Request &= "ALTER TABLE [" & Table_Name & "] ALTER COLUMN [" & Column_Name & "] "
                     STR_SQL_Request += FormatColumnType(aColumn.ColumnType, aColumn.ColumnSize)
@@ -537,6 +534,7 @@ Public Class PluginSQL
 
                 command.Connection.Close()
             Catch ex As Exception
+                command.Connection.Close()
                 UpdateColumns.JsonContent = "[]"
                 UpdateColumns.ErrorCode = "SQLAlterTable"
                 UpdateColumns.ErrorMessage = "Error[" & UpdateColumns.ErrorCode & "] > " & ex.Message
@@ -549,6 +547,7 @@ Public Class PluginSQL
                 command.ExecuteNonQuery()
                 command.Connection.Close()
             Catch ex As Exception
+                command.Connection.Close()
                 UpdateColumns.JsonContent = "[]"
                 UpdateColumns.ErrorCode = "SQLAlterTable"
                 UpdateColumns.ErrorMessage = "Error[" & UpdateColumns.ErrorCode & "] > " & ex.Message
@@ -652,7 +651,7 @@ Public Class PluginSQL
                 End If
 
                 'c'est une ligne avec du code
-                myline &= ic
+                myline &= ic & " "
             Next
 
             myline = DataHelpers.CollapseWhitespace(myline)
@@ -863,7 +862,7 @@ Public Class PluginSQL
                     ' Gere le mapping entre les colonnes
                     For Each element In COL_ARRAY
                         If Header Then
-                            bulkCopy.ColumnMappings.Add(element.COLDATA, element.COLFILE)
+                            bulkCopy.ColumnMappings.Add(element.COLFILE, element.COLDATA)
                         End If
                     Next
                     bulkCopy.WriteToServer(csv)
@@ -970,7 +969,7 @@ Public Class PluginSQL
 
     Public Function Search_Query(ByVal CX As CX_SQL_Info, ByVal Table As String, ByVal Search As String) As QueryAnswer
         Search_Query = New QueryAnswer
-        Dim sqlCriteria As String = String.Empty
+        Dim sqlCriteria As String = " WHERE "
         Dim STR_SQL_Request As String = String.Empty
 
         'Load
@@ -1010,7 +1009,7 @@ Public Class PluginSQL
         End Try
 
         Try
-            sqlCriteria = DataHelpers.RemoveSuffix(sqlCriteria, " WHERE 1=1")
+            sqlCriteria = DataHelpers.RemoveSuffix(sqlCriteria & "1=1", " WHERE 1=1")
             STR_SQL_Request = DataHelpers.RemoveSuffix(STR_SQL_Request, ",")
 
             Using Connection As New SqlClient.SqlConnection(CX.ConnectionString)
@@ -1090,8 +1089,8 @@ Public Class PluginSQL
                     CN.Open()
                     txRecordCount = c.ExecuteNonQuery()
                     If txRecordCount > 0 Then
-                        c.CommandText = "SELECT SCOPE_IDENTITY();"
-                        Dim ID As String = CType(c.ExecuteScalar, String)
+                        c.CommandText = "SELECT @@IDENTITY;"
+                        Dim ID As String = Convert.ToString(c.ExecuteScalar)
                         Update_A_Record.JsonContent = ID
                         Update_A_Record.ErrorCode = "IResult"
                         Update_A_Record.ErrorMessage += StringResourceCache.GetString(-1393086693)

@@ -38,7 +38,7 @@ Public Module CollabServer
                 Dim Contact = Found("contacts").FirstOrDefault(Function(c) CStr(c("ContactListID")) = Request.Query("ContactListID") AndAlso CStr(c("id")) = Request.Query("id"))
                 If Contact Is Nothing Then Return StandInAnswer.Status(404, "Not Found")
                 If Request.Method = "PATCH" Then
-                    For Each Field As Match In Regex.Matches(Request.Body, """(\w+)"":""\1"":""((?:[^""\\]|\\.)*)""")
+                    For Each Field As Match In Regex.Matches(Request.Body, """(\w+)"":""((?:[^""\\]|\\.)*)""")
                         Contact(Field.Groups(1).Value) = Field.Groups(2).Value
                     Next
                     Return StandInAnswer.Json(Contact)

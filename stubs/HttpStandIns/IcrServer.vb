@@ -23,7 +23,7 @@ Public Module IcrServer
                 Return StandInAnswer.Json(New JObject(New JProperty("tables", If(Found, New JObject())), New JProperty("views", String.Empty),
                                                       New JProperty("totalRecords", New JObject(New JProperty("totalRecords", If(Found Is Nothing, 0, 1))))))
             Case "data/save"
-                Return Save(Request.Body)
+                Return Save(Request)
         End Select
         Return StandInAnswer.Status(404, "Not Found")
     End Function
@@ -36,17 +36,25 @@ Public Module IcrServer
         Return StandInAnswer.Json(New JObject(New JProperty("token", Token)))
     End Function
 
+    ''' <summary>One field of a record: name, "name" or 'name', then 'text', "text" or a bare value.</summary>
+    Private ReadOnly Field As New Regex("\G,?(?:""(\w+)""|'(\w+)'|(\w+)):(?:'((?:[^'\\]|\\.)*)'|""((?:[^""\\]|\\.)*)""|([^,'""]*))")
+
     ''' <summary>
-    ''' A body "&amp;f_Records=[{c_id:'1',name:'value',...}]" (or "name':value" pairs): creates the record
-    ''' of that c_id or updates it, and answers the records saved.
+    ''' A form field f_Records=[{c_id:'1',name:'value',"name":"value",...}] (quoted values take backslash
+    ''' escapes): creates the record of that c_id or updates it, and answers the records saved.
     ''' </summary>
-    Private Function Save(ByVal Body As String) As StandInAnswer
-        Dim Start As Integer = Body.IndexOf("f_Records=[{")
-        If Start < 0 Then Return StandInAnswer.Status(400, "Bad Request", "{""message"":""f_Records expected""}")
+    Private Function Save(ByVal Request As StandInRequest) As StandInAnswer
+        Dim Sent As String = If(Request.Form()("f_Records"), String.Empty)
+        If Not (Sent.StartsWith("[{") AndAlso Sent.EndsWith("}]")) Then Return StandInAnswer.Status(400, "Bad Request", "{""message"":""f_Records expected""}")
+        Dim Inner As String = Sent.Substring(2, Sent.Length - 4)
         Dim Fields As New JObject
-        For Each Pair As Match In Regex.Matches(Body.Substring(Start + 12).TrimEnd("]"c, "}"c), "(?:^|,)""?(\w+)'?:('([^']*)'|[^,]*)")
-            Fields(Pair.Groups(1).Value) = If(Pair.Groups(3).Success, Pair.Groups(3).Value, Pair.Groups(2).Value)
+        Dim Read As Integer = 0
+        For Each Pair As Match In Field.Matches(Inner)
+            Dim Name = Pair.Groups.Cast(Of Group)().Skip(1).Take(3).First(Function(g) g.Success).Value
+            Fields(Name) = Regex.Replace(Pair.Groups.Cast(Of Group)().Skip(4).First(Function(g) g.Success).Value, "\\(.)", "$1")
+            Read = Pair.Index + Pair.Length
         Next
+        If Read <> Inner.Length Then Return StandInAnswer.Status(400, "Bad Request", "{""message"":""malformed record""}")
         If CStr(Fields("c_id")) = String.Empty Then Return StandInAnswer.Status(400, "Bad Request", "{""message"":""c_id expected""}")
         Dim Records = CType(Icr()("records"), JArray)
         Dim Existing = CType(Records.FirstOrDefault(Function(r) CStr(r("c_id")) = CStr(Fields("c_id"))), JObject)

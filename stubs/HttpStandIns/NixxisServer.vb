@@ -72,14 +72,18 @@ Public Module NixxisServer
     End Sub
 
     ''' <summary>
-    ''' The search form: inputfields "SELECT'Name]" Like "value"'Other]" is Not null" (every condition
-    ''' must hold; % and _ are wildcards of Like), outputfields "'Name]"'Other]"" the columns answered.
+    ''' The search form: inputfields "SELECT'Name]" Like "value",'Other]" is Not null " (every condition
+    ''' must hold; % and _ are wildcards of Like), outputfields "'Name]",'Other]"" the columns answered.
     ''' </summary>
     Private Function Search(ByVal Form As Specialized.NameValueCollection) As StandInAnswer
+        Const Condition As String = "'([^\]]+)\]"" (?:is Not null|Like ""([^""]*)"")"
         Dim Found = Table(Form("tableName"))
         If Found Is Nothing Then Return StandInAnswer.Status(404, "Not Found")
-        Dim Conditions = Regex.Matches(If(Form("inputfields"), String.Empty), "'([^\]]+)\]"" (?:is Not null|Like ""([^""]*)"")").Cast(Of Match)().ToList()
-        Dim Columns = Regex.Matches(If(Form("outputfields"), String.Empty), "'([^\]]+)\]""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        Dim Inputs = Regex.Match(If(Form("inputfields"), String.Empty), "^SELECT((?:" & Condition & ")(?:,(?:" & Condition & "))*)? $")
+        Dim Outputs = Regex.Match(If(Form("outputfields"), String.Empty), "^(?:'[^\]]+\]""(?:,'[^\]]+\]"")*)? ?$")
+        If Not Inputs.Success OrElse Not Outputs.Success Then Return StandInAnswer.Status(400, "Bad Request")
+        Dim Conditions = Regex.Matches(Inputs.Groups(1).Value, Condition).Cast(Of Match)().ToList()
+        Dim Columns = Regex.Matches(Outputs.Value, "'([^\]]+)\]""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
         Dim Rows As New JArray
         For Each Row As JObject In Found("records")
             Dim Holds = Conditions.All(Function(c)
