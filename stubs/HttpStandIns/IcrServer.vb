@@ -36,8 +36,8 @@ Public Module IcrServer
         Return StandInAnswer.Json(New JObject(New JProperty("token", Token)))
     End Function
 
-    ''' <summary>One field of a record: name, "name" or 'name', then 'text', "text" or a bare value.</summary>
-    Private ReadOnly Field As New Regex("\G,?(?:""(\w+)""|'(\w+)'|(\w+)):(?:'((?:[^'\\]|\\.)*)'|""((?:[^""\\]|\\.)*)""|([^,'""]*))")
+    ''' <summary>One field of a record: name or "name", then 'text', "text" or a bare value.</summary>
+    Private ReadOnly Field As New Regex("\G,?(?:""(\w+)""|(\w+)):(?:'((?:[^'\\]|\\.)*)'|""((?:[^""\\]|\\.)*)""|([^,'""]*))")
 
     ''' <summary>
     ''' A form field f_Records=[{c_id:'1',name:'value',"name":"value",...}] (quoted values take backslash
@@ -50,8 +50,8 @@ Public Module IcrServer
         Dim Fields As New JObject
         Dim Read As Integer = 0
         For Each Pair As Match In Field.Matches(Inner)
-            Dim Name = Pair.Groups.Cast(Of Group)().Skip(1).Take(3).First(Function(g) g.Success).Value
-            Fields(Name) = Regex.Replace(Pair.Groups.Cast(Of Group)().Skip(4).First(Function(g) g.Success).Value, "\\(.)", "$1")
+            Dim Name = Pair.Groups.Cast(Of Group)().Skip(1).Take(2).First(Function(g) g.Success).Value
+            Fields(Name) = Regex.Replace(Pair.Groups.Cast(Of Group)().Skip(3).First(Function(g) g.Success).Value, "\\(.)", "$1")
             Read = Pair.Index + Pair.Length
         Next
         If Read <> Inner.Length Then Return StandInAnswer.Status(400, "Bad Request", "{""message"":""malformed record""}")
