@@ -5,7 +5,7 @@
 set -euo pipefail
 ROOT=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
 RUN=$ROOT/.run
-SITE=$ROOT/002_eScriptRun/src
+SITE=$ROOT/eScriptRun/src
 PIDS=()
 
 install_missing() {
@@ -39,7 +39,7 @@ start_services() {
   mysqld --user=mysql --bind-address=127.0.0.1 --port=3306 >"$RUN/mysqld.log" 2>&1 &
   PIDS+=($!)
   wait_port 3306 MariaDB
-  mysql -uroot <"$ROOT/002_eScriptRun/database.sql"
+  mysql -uroot <"$ROOT/eScriptRun/database.sql"
 
   if [ -f "$ROOT/stubs/HttpStandIns/bin/HttpStandIns.exe" ]; then
     mono "$ROOT/stubs/HttpStandIns/bin/HttpStandIns.exe" "$ROOT/stubs/HttpStandIns/data.json" >"$RUN/standins.log" 2>&1 &
@@ -54,7 +54,7 @@ start_services() {
 
   (cd "$RUN" && exec fastcgi-mono-server4 "/applications=/:$SITE" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1) &
   PIDS+=($!)
-  sed -e "s|@RUN@|$RUN|g" -e "s|@SITE@|$SITE|g" "$ROOT/002_eScriptRun/nginx.conf" >"$RUN/nginx.conf"
+  sed -e "s|@RUN@|$RUN|g" -e "s|@SITE@|$SITE|g" "$ROOT/eScriptRun/nginx.conf" >"$RUN/nginx.conf"
   nginx -c "$RUN/nginx.conf" -g 'daemon off;' &
   PIDS+=($!)
   wait_port 9000 mono-fastcgi-server4

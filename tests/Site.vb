@@ -6,7 +6,7 @@ Imports Newtonsoft.Json
 ''' </summary>
 Public Class Site
     Public Const Root As String = "http://127.0.0.1:8080/"
-    Public Shared ReadOnly SiteFolder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../002_eScriptRun/src"))
+    Public Shared ReadOnly SiteFolder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../eScriptRun/src"))
     Private ReadOnly Cookies As New CookieContainer()
 
     Public Function Post(ByVal Service As String, ByVal Method As String, Optional ByVal Parameters As Object = Nothing) As JToken
