@@ -53,7 +53,7 @@ Public Class data_access
         'check if Cx is in memory
         Dim jsonResponse As String = FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
         If jsonResponse <> String.Empty Then
-            Return "Failed to initialize Cx " & db(jsonResponse) & creator_marker_tag
+            Return "Failed to initialize Cx " & RestoreTags(jsonResponse) & creator_marker_tag
         End If
 
         Select Case Application(GuidCx)(0).ToString
@@ -64,7 +64,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "MySql_Maria" 'mySql
@@ -74,7 +74,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "NIXXIS" 'NIXXIS
@@ -110,7 +110,7 @@ Public Class data_access
         'check if Cx is in memory
         Dim jsonResponse As String = FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
         If jsonResponse <> String.Empty Then
-            Return "Failed to initialize Cx " & db(jsonResponse) & creator_marker_tag
+            Return "Failed to initialize Cx " & RestoreTags(jsonResponse) & creator_marker_tag
         End If
 
         Select Case Application(GuidCx)(0).ToString
@@ -121,7 +121,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "MySql_Maria" 'mySql
@@ -131,7 +131,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "NIXXIS" 'NIXXIS
@@ -166,7 +166,7 @@ Public Class data_access
         'check if Cx is in memory
         Dim jsonResponse As String = FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
         If jsonResponse <> String.Empty Then
-            Return "Failed to initialize Cx " & db(jsonResponse) & creator_marker_tag
+            Return "Failed to initialize Cx " & RestoreTags(jsonResponse) & creator_marker_tag
         End If
 
         Select Case Application(GuidCx)(0).ToString
@@ -177,7 +177,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "MySql_Maria" 'mySql
@@ -187,7 +187,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "NIXXIS" 'NIXXIS
@@ -222,7 +222,7 @@ Public Class data_access
         'check if Cx is in memory
         Dim jsonResponse As String = FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
         If jsonResponse <> String.Empty Then
-            Return "Failed to initialize Cx " & db(jsonResponse) & creator_marker_tag
+            Return "Failed to initialize Cx " & RestoreTags(jsonResponse) & creator_marker_tag
         End If
 
         Select Case Application(GuidCx)(0).ToString
@@ -233,7 +233,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "MySql_Maria" 'mySql
@@ -243,7 +243,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return answer.JsonContent
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case "NIXXIS" 'NIXXIS
@@ -256,9 +256,9 @@ Public Class data_access
                         ElseIf answer.ErrorCode = Code_UserNoLongerLogged Then
                             Application(GuidCx) = Nothing
                             jsonResponse = FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
-                            If jsonResponse <> String.Empty Then Return "Failed to initialize Cx " & db(jsonResponse) & creator_marker_tag
+                            If jsonResponse <> String.Empty Then Return "Failed to initialize Cx " & RestoreTags(jsonResponse) & creator_marker_tag
                         Else
-                            Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                            Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                         End If
                     Next
                     Return "failed after 3 tentatives."
@@ -366,9 +366,9 @@ Public Class data_access
                                 If res.ErrorCode = String.Empty Then
                                     answer.Add("The record for Cx " + CX + " of table " + REQUEST_TO_EXECUTE.Table + " has been updated.")
                                 ElseIf res.ErrorCode = Code_RecordAlreadyExisting Then
-                                    answer.Add("An error occured : " + res.ErrorCode + ".The record already exists - " + res.JsonContent + " - " + db(res.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + res.ErrorCode + ".The record already exists - " + res.JsonContent + " - " + RestoreTags(res.ErrorMessage) + ".")
                                 Else
-                                    answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + res.ErrorCode + ". - " + RestoreTags(res.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -381,9 +381,9 @@ Public Class data_access
                                 If res.ErrorCode = String.Empty Then
                                     answer.Add("The record for Cx " + CX + " of table " + REQUEST_TO_EXECUTE.Table + " has been updated.")
                                 ElseIf res.ErrorCode = Code_RecordAlreadyExisting Then
-                                    answer.Add("An error occured : " + res.ErrorCode + ".The record already exists - " + res.JsonContent + " - " + db(res.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + res.ErrorCode + ".The record already exists - " + res.JsonContent + " - " + RestoreTags(res.ErrorMessage) + ".")
                                 Else
-                                    answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + res.ErrorCode + ". - " + RestoreTags(res.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -400,14 +400,14 @@ Public Class data_access
                                         updated = True
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UpdatedCxDoesNotExistAtNixxis Then
-                                        answer.Add("An error occured : " + res.ErrorCode + ".Trying to update a record on a CX that does not exist - " + res.JsonContent + " - " + db(res.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + res.ErrorCode + ".Trying to update a record on a CX that does not exist - " + res.JsonContent + " - " + RestoreTags(res.ErrorMessage) + ".")
                                         updated = True
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
                                         If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
-                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + RestoreTags(res.ErrorMessage) + ".")
                                         updated = True
                                         Exit For
                                     End If
@@ -426,14 +426,14 @@ Public Class data_access
                                         updated = True
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UpdateRequestError Then
-                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + res.JsonContent + " - " + db(res.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + res.JsonContent + " - " + RestoreTags(res.ErrorMessage) + ".")
                                         updated = True
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
                                         If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
-                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + RestoreTags(res.ErrorMessage) + ".")
                                         updated = True
                                         Exit For
                                     End If
@@ -452,14 +452,14 @@ Public Class data_access
                                         updated = True
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UpdateRequestError Then
-                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + res.JsonContent + " - " + db(res.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + res.JsonContent + " - " + RestoreTags(res.ErrorMessage) + ".")
                                         updated = True
                                         Exit For
                                     ElseIf res.ErrorCode = Code_UserNoLongerLogged Then
                                         Application(CX) = Nothing
                                         If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
-                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + db(res.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + res.ErrorCode + ". - " + RestoreTags(res.ErrorMessage) + ".")
                                         updated = True
                                         Exit For
                                     End If
@@ -470,12 +470,12 @@ Public Class data_access
 
                 Catch ex As Exception
                     LOGGER.Error("An error occured with plugin " + Application(CX)(0) + " - " + ex.Message, ex)
-                    answer.Add("An error occured : " + db(ex.Message) + ".")
+                    answer.Add("An error occured : " + RestoreTags(ex.Message) + ".")
                 End Try
 
             Else
                 LOGGER.Error("Failed to initialize Cx " + CX + ".")
-                answer.Add("Failed to initialize Cx. Answer from server : " + db(jsonResponse) + ".")
+                answer.Add("Failed to initialize Cx. Answer from server : " + RestoreTags(jsonResponse) + ".")
             End If
 
         Next
@@ -504,7 +504,7 @@ Public Class data_access
                                 If answerQuery.ErrorCode = String.Empty Then
                                     answer.Add("Cx " + CX + " - query " + REQUEST_TO_EXECUTE.Table + " - answer : " + answerQuery.JsonContent + ".")
                                 Else
-                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -517,7 +517,7 @@ Public Class data_access
                                 If answerQuery.ErrorCode = String.Empty Then
                                     answer.Add("Cx " + CX + " - query " + REQUEST_TO_EXECUTE.Table + " - answer : " + answerQuery.JsonContent + ".")
                                 Else
-                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -536,7 +536,7 @@ Public Class data_access
                                         Application(CX) = Nothing
                                         If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
-                                        answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                         answered = True
                                         Exit For
                                     End If
@@ -561,7 +561,7 @@ Public Class data_access
                                         Application(CX) = Nothing
                                         If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
-                                        answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                         answered = True
                                         Exit For
                                     End If
@@ -585,7 +585,7 @@ Public Class data_access
                                         Application(CX) = Nothing
                                         If FillGuidCxInCaseOfNecessary(Guid_Company, CX) <> String.Empty Then Exit For
                                     Else
-                                        answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                        answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                         answered = True
                                         Exit For
                                     End If
@@ -598,12 +598,12 @@ Public Class data_access
                     End Select
                 Catch ex As Exception
                     LOGGER.Error("An error occured with plugin " + Application(CX)(0) + " - " + ex.Message, ex)
-                    answer.Add("An error occured : " + db(ex.Message) + ".")
+                    answer.Add("An error occured : " + RestoreTags(ex.Message) + ".")
                 End Try
 
             Else
                 LOGGER.Error("Failed to initialize Cx " + CX + ".")
-                answer.Add("Failed to initialize Cx. Answer from server : " + db(jsonResponse) + ".")
+                answer.Add("Failed to initialize Cx. Answer from server : " + RestoreTags(jsonResponse) + ".")
             End If
 
         Next
@@ -631,7 +631,7 @@ Public Class data_access
                                 If answerQuery.ErrorCode = String.Empty Then
                                     answer.Add("This query for Cx " + REQUEST_TO_EXECUTE.PK + " - " + REQUEST_TO_EXECUTE.Table + " - returns : " + answerQuery.JsonContent + ".")
                                 Else
-                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -644,7 +644,7 @@ Public Class data_access
                                 If answerQuery.ErrorCode = String.Empty Then
                                     answer.Add("This query for Cx " + REQUEST_TO_EXECUTE.PK + " - " + REQUEST_TO_EXECUTE.Table + " - returns : " + answerQuery.JsonContent + ".")
                                 Else
-                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -657,12 +657,12 @@ Public Class data_access
                     End Select
                 Catch ex As Exception
                     LOGGER.Error("An error occured with plugin " + Application(CX)(0) + " - " + ex.Message, ex)
-                    answer.Add("An error occured : " + db(ex.Message) + ".")
+                    answer.Add("An error occured : " + RestoreTags(ex.Message) + ".")
                 End Try
 
             Else
                 LOGGER.Error("Failed to initialize Cx " + CX + ".")
-                answer.Add("Failed to initialize Cx. Answer from server : " + db(jsonResponse) + ".")
+                answer.Add("Failed to initialize Cx. Answer from server : " + RestoreTags(jsonResponse) + ".")
             End If
 
         Next
@@ -690,7 +690,7 @@ Public Class data_access
                                 If answerQuery.ErrorCode = String.Empty Then
                                     answer.Add("This query for Cx " + REQUEST_TO_EXECUTE.PK + " - " + REQUEST_TO_EXECUTE.Table + " - returns : " + answerQuery.JsonContent + ".")
                                 Else
-                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -703,7 +703,7 @@ Public Class data_access
                                 If answerQuery.ErrorCode = String.Empty Then
                                     answer.Add("This query for Cx " + REQUEST_TO_EXECUTE.PK + " - " + REQUEST_TO_EXECUTE.Table + " - returns : " + answerQuery.JsonContent + ".")
                                 Else
-                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + db(answerQuery.ErrorMessage) + ".")
+                                    answer.Add("An error occured : " + answerQuery.ErrorCode + " - " + RestoreTags(answerQuery.ErrorMessage) + ".")
                                 End If
                             End Using
 
@@ -713,12 +713,12 @@ Public Class data_access
                     End Select
                 Catch ex As Exception
                     LOGGER.Error("An error occured with plugin " + Application(CX)(0) + " - " + ex.Message, ex)
-                    answer.Add("An error occured : " + db(ex.Message) + ".")
+                    answer.Add("An error occured : " + RestoreTags(ex.Message) + ".")
                 End Try
 
             Else
                 LOGGER.Error("Failed to initialize Cx " + CX + ".")
-                answer.Add("Failed to initialize Cx " + db(jsonResponse) + ".")
+                answer.Add("Failed to initialize Cx " + RestoreTags(jsonResponse) + ".")
             End If
 
         Next
@@ -840,8 +840,8 @@ Public Class data_access
                 property_To_read.CreateReader()
 
                 Dim CX As String = property_To_read.Name
-                Dim CX_Value As String = String.Empty
-                Dim Table_Value As String = String.Empty
+                Dim Where_Value As String = String.Empty
+                Dim From_Value As String = String.Empty
                 Dim Fields As String = String.Empty
                 Dim WhereNoConverted As String = String.Empty
 
@@ -869,11 +869,11 @@ Public Class data_access
 
                     ElseIf name = "Where" Then
 
-                        CX_Value = innerValue_property.Value.ToString
+                        Where_Value = innerValue_property.Value.ToString
 
                     ElseIf name = "From" Then
 
-                        Table_Value = innerValue_property.Value.ToString
+                        From_Value = innerValue_property.Value.ToString
 
                     ElseIf name = "Fields" Then
 
@@ -890,18 +890,18 @@ Public Class data_access
                 If WhereNoConverted = "Table" Then
 
                     If Fields = String.Empty Then
-                        REQUEST_TO_EXECUTE.Request = "SELECT " + CX_Value + ", " + Table_Value + " from " + REQUEST_TO_EXECUTE.Table + " where - "
+                        REQUEST_TO_EXECUTE.Request = "SELECT " + Where_Value + ", " + From_Value + " from " + REQUEST_TO_EXECUTE.Table + " where - "
                     Else
-                        REQUEST_TO_EXECUTE.Request = "SELECT " + CX_Value + ", " + Table_Value + " from " + REQUEST_TO_EXECUTE.Table + " where - " + Replace(Replace(Fields, Limit_Open_Tag, CONCATENATION), Limit_Close_Tag, CONCATENATION)
+                        REQUEST_TO_EXECUTE.Request = "SELECT " + Where_Value + ", " + From_Value + " from " + REQUEST_TO_EXECUTE.Table + " where - " + Replace(Replace(Fields, Limit_Open_Tag, CONCATENATION), Limit_Close_Tag, CONCATENATION)
                         REQUEST_TO_EXECUTE.CLAUSE = Replace(Replace(Fields, Limit_Open_Tag, CONCATENATION), Limit_Close_Tag, CONCATENATION)
                     End If
 
                     Dim Col = New COLUMN_DESCRI
-                    Col.ColumnName = CX_Value
+                    Col.ColumnName = Where_Value
                     REQUEST_TO_EXECUTE.Add_Column(Col)
 
                     Col = New COLUMN_DESCRI
-                    Col.ColumnName = Table_Value
+                    Col.ColumnName = From_Value
                     REQUEST_TO_EXECUTE.Add_Column(Col)
 
                 Else
@@ -1445,7 +1445,7 @@ Public Class data_access
                 If responseString <> String.Empty Then
                     Try
 
-                        answer = responseString.ToString
+                        answer = responseString
 
 
                     Catch ex As Exception
@@ -1513,7 +1513,7 @@ Public Class data_access
         'check if Cx is in memory
         Dim jsonResponse As String = FillGuidCxInCaseOfNecessary(Guid_Company, GuidCx)
         If jsonResponse <> String.Empty Then
-            Return "Failed to initialize Cx " & db(jsonResponse) & creator_marker_tag
+            Return "Failed to initialize Cx " & RestoreTags(jsonResponse) & creator_marker_tag
         End If
 
         Select Case Application(GuidCx)(0).ToString
@@ -1524,7 +1524,7 @@ Public Class data_access
                     If answer.ErrorCode = String.Empty Then
                         Return "The customer has been added - " + answer.JsonContent + creator_marker_tag
                     Else
-                        Return "An error occured - " + db(answer.ErrorMessage) + creator_marker_tag
+                        Return "An error occured - " + RestoreTags(answer.ErrorMessage) + creator_marker_tag
                     End If
                 End Using
             Case Else
@@ -1550,7 +1550,7 @@ Public Class data_access
             Dim ResponseContent As String = reader.ReadToEnd()
             response.Close()
 
-            answer = ResponseContent.ToString
+            answer = ResponseContent
 
         Catch ex As Exception
             Dim Logger As ILog = LogManager.GetLogger("RollingLogFileAppender")
@@ -1858,9 +1858,9 @@ Public Class data_access
 
             Dim smsprovider As SMSPROVIDER = New SMSPROVIDER
             Dim jo As JObject = JObject.Parse(jsonAnswer)
-            Dim CX_REQUEST As List(Of JToken) = jo.Children.ToList
+            Dim children As List(Of JToken) = jo.Children.ToList
 
-            For Each property_To_read As JProperty In CX_REQUEST
+            For Each property_To_read As JProperty In children
                 property_To_read.CreateReader()
                 'parse each row in the request array
                 Dim innerJArray As JArray = JArray.Parse(property_To_read.Value.ToString)
@@ -1906,20 +1906,20 @@ Public Class data_access
 
             If jsonResponse <> String.Empty Then
 
-                Dim CX_REQUEST As CxConfiguration = Newtonsoft.Json.JsonConvert.DeserializeObject(Of CxConfiguration)(jsonResponse)
+                Dim CxConfig As CxConfiguration = Newtonsoft.Json.JsonConvert.DeserializeObject(Of CxConfiguration)(jsonResponse)
 
                 'store in memory the current connexion info
-                If CX_REQUEST.Access_Plugin = String.Empty Or CX_REQUEST.Access_Plugin.ToUpper = "SQL_SERVER" Then 'SQL Server
+                If CxConfig.Access_Plugin = String.Empty Or CxConfig.Access_Plugin.ToUpper = "SQL_SERVER" Then 'SQL Server
                     Using plugin As PluginSQL = New PluginSQL
 
                         Dim CX As PluginSQL.CX_DESCRIPTION = New PluginSQL.CX_DESCRIPTION
-                        CX.Catalog = CX_REQUEST.Catalog
-                        CX.Server = CX_REQUEST.Server
-                        CX.Cx_User = CX_REQUEST.Cx_User
-                        CX.Cx_Pwd = CX_REQUEST.Cx_Pwd
+                        CX.Catalog = CxConfig.Catalog
+                        CX.Server = CxConfig.Server
+                        CX.Cx_User = CxConfig.Cx_User
+                        CX.Cx_Pwd = CxConfig.Cx_Pwd
 
                         Dim answer As PluginSQL.CX_SQL_Info = plugin.InitCX(CX)
-                        answer.Designation = CX_REQUEST.Designation
+                        answer.Designation = CxConfig.Designation
                         answer.Plugin = "SQL_Server"
                         If answer.ErrorCode = String.Empty Then
 
@@ -1927,23 +1927,23 @@ Public Class data_access
                             generalArray.Add(answer.Plugin)
                             generalArray.Add(answer)
 
-                            Application(CX_REQUEST.Guid_Cx) = generalArray
+                            Application(CxConfig.Guid_Cx) = generalArray
                         Else
                             Return answer.ErrorMessage
                         End If
 
                     End Using 'plugin whith SQL Server
-                ElseIf CX_REQUEST.Access_Plugin.ToUpper = "MYSQL_MARIA" Then 'mySql
+                ElseIf CxConfig.Access_Plugin.ToUpper = "MYSQL_MARIA" Then 'mySql
 
                     Using plugin As PluginMySQL = New PluginMySQL
 
                         Dim CX As PluginMySQL.CX_DESCRIPTION = New PluginMySQL.CX_DESCRIPTION
-                        CX.Catalog = CX_REQUEST.Catalog
-                        CX.Server = CX_REQUEST.Server
-                        CX.Cx_User = CX_REQUEST.Cx_User
-                        CX.Cx_Pwd = CX_REQUEST.Cx_Pwd
+                        CX.Catalog = CxConfig.Catalog
+                        CX.Server = CxConfig.Server
+                        CX.Cx_User = CxConfig.Cx_User
+                        CX.Cx_Pwd = CxConfig.Cx_Pwd
                         Dim answer As PluginMySQL.CX_MySQL_Info = plugin.InitCX(CX)
-                        answer.Designation = CX_REQUEST.Designation
+                        answer.Designation = CxConfig.Designation
                         answer.Plugin = "MySql_Maria"
 
                         If answer.ErrorCode = String.Empty Then
@@ -1952,86 +1952,86 @@ Public Class data_access
                             generalArray.Add(answer.Plugin)
                             generalArray.Add(answer)
 
-                            Application(CX_REQUEST.Guid_Cx) = generalArray
+                            Application(CxConfig.Guid_Cx) = generalArray
                         Else
                             Return answer.ErrorMessage
                         End If
 
                     End Using
 
-                ElseIf CX_REQUEST.Access_Plugin.ToUpper = "NIXXIS" Then 'NIXXIS
+                ElseIf CxConfig.Access_Plugin.ToUpper = "NIXXIS" Then 'NIXXIS
                     Using plugin As PluginNIXXIS = New PluginNIXXIS
 
                         Dim CX As PluginNIXXIS.CX_DESCRIPTION = New PluginNIXXIS.CX_DESCRIPTION
-                        CX.URI = CX_REQUEST.Ws_Addr
-                        CX.Nixxis_User = CX_REQUEST.Cx_User
-                        CX.Nixxis_Pwd = CX_REQUEST.Cx_Pwd
+                        CX.URI = CxConfig.Ws_Addr
+                        CX.Nixxis_User = CxConfig.Cx_User
+                        CX.Nixxis_Pwd = CxConfig.Cx_Pwd
                         Dim answer As PluginNIXXIS.CX_NIXXIS_Info = plugin.InitCX(CX)
-                        answer.Designation = CX_REQUEST.Designation
-                        answer.Plugin = CX_REQUEST.Access_Plugin
+                        answer.Designation = CxConfig.Designation
+                        answer.Plugin = CxConfig.Access_Plugin
                         If answer.ErrorCode = String.Empty Then
 
                             Dim generalArray As ArrayList = New ArrayList
                             generalArray.Add(answer.Plugin)
                             generalArray.Add(answer)
 
-                            Application(CX_REQUEST.Guid_Cx) = generalArray
+                            Application(CxConfig.Guid_Cx) = generalArray
                         Else
                             Return answer.ErrorMessage
                         End If
 
                     End Using
 
-                ElseIf CX_REQUEST.Access_Plugin.ToUpper = "COLLAB" Then 'COLLAB
+                ElseIf CxConfig.Access_Plugin.ToUpper = "COLLAB" Then 'COLLAB
                     Using plugin As PluginCollab = New PluginCollab
 
                         Dim CX As PluginCollab.CX_DESCRIPTION = New PluginCollab.CX_DESCRIPTION
-                        CX.URI = CX_REQUEST.Ws_Addr
-                        CX.Collab_username = CX_REQUEST.Cx_User
-                        CX.Collab_password = CX_REQUEST.Cx_Pwd
-                        CX.Collab_scope = CX_REQUEST.Server
-                        Dim jsonSplit() = Split(CX_REQUEST.Catalog, ";")
+                        CX.URI = CxConfig.Ws_Addr
+                        CX.Collab_username = CxConfig.Cx_User
+                        CX.Collab_password = CxConfig.Cx_Pwd
+                        CX.Collab_scope = CxConfig.Server
+                        Dim jsonSplit() = Split(CxConfig.Catalog, ";")
                         CX.Collab_client_id = jsonSplit(0)
                         CX.Collab_client_secret = jsonSplit(1)
-                        Dim jsonSentencePathSplit() = Split(CX_REQUEST.Path_Sentence, ";")
+                        Dim jsonSentencePathSplit() = Split(CxConfig.Path_Sentence, ";")
                         CX.Collab_tenant = jsonSentencePathSplit(0)
                         CX.Collab_Url_To_Contact = jsonSentencePathSplit(1)
                         CX.Collab_ServiceID = CInt(Val(jsonSentencePathSplit(2)))
                         CX.Collab_ContactListID = CInt(Val(jsonSentencePathSplit(3)))
                         Dim answer As PluginCollab.CX_Collab_Info = plugin.InitCX(CX)
-                        answer.Designation = CX_REQUEST.Designation
-                        answer.Plugin = CX_REQUEST.Access_Plugin
+                        answer.Designation = CxConfig.Designation
+                        answer.Plugin = CxConfig.Access_Plugin
                         If answer.ErrorCode = String.Empty Then
 
                             Dim generalArray As ArrayList = New ArrayList
                             generalArray.Add(answer.Plugin)
                             generalArray.Add(answer)
 
-                            Application(CX_REQUEST.Guid_Cx) = generalArray
+                            Application(CxConfig.Guid_Cx) = generalArray
                         Else
                             Return answer.ErrorMessage
                         End If
 
                     End Using
 
-                ElseIf CX_REQUEST.Access_Plugin.ToUpper = "ICR" Then 'ICR
+                ElseIf CxConfig.Access_Plugin.ToUpper = "ICR" Then 'ICR
                     Using plugin As PluginICR = New PluginICR
 
                         Dim CX As PluginICR.CX_DESCRIPTION = New PluginICR.CX_DESCRIPTION
-                        CX.URI = CX_REQUEST.Ws_Addr
-                        CX.ICR_User = CX_REQUEST.Cx_User
-                        CX.ICR_Pwd = CX_REQUEST.Cx_Pwd
-                        CX.Extra_Fields = CX_REQUEST.Path_Sentence
+                        CX.URI = CxConfig.Ws_Addr
+                        CX.ICR_User = CxConfig.Cx_User
+                        CX.ICR_Pwd = CxConfig.Cx_Pwd
+                        CX.Extra_Fields = CxConfig.Path_Sentence
                         Dim answer As PluginICR.CX_ICR_Info = plugin.InitCX(CX)
-                        answer.Designation = CX_REQUEST.Designation
-                        answer.Plugin = CX_REQUEST.Access_Plugin
+                        answer.Designation = CxConfig.Designation
+                        answer.Plugin = CxConfig.Access_Plugin
                         If answer.ErrorCode = String.Empty Then
 
                             Dim generalArray As ArrayList = New ArrayList
                             generalArray.Add(answer.Plugin)
                             generalArray.Add(answer)
 
-                            Application(CX_REQUEST.Guid_Cx) = generalArray
+                            Application(CxConfig.Guid_Cx) = generalArray
                         Else
                             Return answer.ErrorMessage
                         End If

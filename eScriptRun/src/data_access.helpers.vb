@@ -8,7 +8,7 @@ Imports System.Net.Mail
 ''' </summary>
 Partial Public Class data_access
 
-    ''' <summary>Balises qui entourent les noms dans les requêtes des scripts ; db() les rend en &lt; et &gt;.</summary>
+    ''' <summary>Balises qui entourent les noms dans les requêtes des scripts ; RestoreTags() les rend en &lt; et &gt;.</summary>
     Private Const Limit_Open_Tag As String = "&lt;"
     Private Const Limit_Close_Tag As String = "&gt;"
     ''' <summary>Fin de ligne d'un message d'erreur, rendue en &lt;br&gt;.</summary>
@@ -30,7 +30,7 @@ Partial Public Class data_access
     Private Const statistic_file As String = "_"
     Private Const statistic_file_extension As String = ".rtv"
 
-    Private Function db(ByVal Message As String) As String
+    Private Function RestoreTags(ByVal Message As String) As String
         Return Replace(Replace(Message, Limit_Open_Tag, "<"), Limit_Close_Tag, ">")
     End Function
 

@@ -29,8 +29,7 @@ Public Class setup
     <WebMethod(EnableSession:=True)> _
     Public Function GetRunningVersion() As String
         Session(Ctes.SessionEnum.Runtime_Version.ToString) = GetType(setup).Assembly.GetName().Version.ToString() & "." & ConfigurationManager.AppSettings(Ctes.KEY_BUILD_DATE)
-        Dim ABC = Session(Ctes.SessionEnum.Runtime_Version.ToString)
-        Return ABC
+        Return Session(Ctes.SessionEnum.Runtime_Version.ToString)
     End Function
 
     <WebMethod(EnableSession:=True)> _
@@ -65,15 +64,15 @@ Public Class setup
 
 
         Try
-            Dim headers As String = HttpContext.Current.Request.ServerVariables("HTTP_SOURCE")
+            Dim source As String = HttpContext.Current.Request.ServerVariables("HTTP_SOURCE")
             Dim MyLog As ILog = LogManager.GetLogger("InstallLogger")
 
-            MyLog.Debug("Found HTTP_SOURCE :" & headers & " checking in password list")
+            MyLog.Debug("Found HTTP_SOURCE :" & source & " checking in password list")
 
-            Dim MailingSecretPwd As String = ConfigurationManager.AppSettings("syncPwd")
+            Dim SyncPasswords As String = ConfigurationManager.AppSettings("syncPwd")
 
-            If String.IsNullOrEmpty(headers) OrElse Array.IndexOf(MailingSecretPwd.Split(";"c), headers) < 0 Then
-                MyLog.Error("SECURITY INVALIDE SOURCE IP:" & headers & " is not an accepted source")
+            If String.IsNullOrEmpty(source) OrElse Array.IndexOf(SyncPasswords.Split(";"c), source) < 0 Then
+                MyLog.Error("SECURITY INVALIDE SOURCE IP:" & source & " is not an accepted source")
                 Return String.Empty
             End If
 
@@ -213,11 +212,11 @@ Public Class setup
                     localdescription.Collab_client_id = details(0)
                     localdescription.Collab_client_secret = details(1)
                     ' TENANT, Url_To_Contact,ServiceID , ContactListID as path sentence
-                    Dim Iammore As String() = Split(MyListCx(i).Path_Sentence, ";")
-                    localdescription.Collab_tenant = Iammore(0)
-                    localdescription.Collab_Url_To_Contact = Iammore(1)
-                    localdescription.Collab_ServiceID = CInt(Val(Iammore(2)))
-                    localdescription.Collab_ContactListID = CInt(Val(Iammore(3)))
+                    Dim pathSentence As String() = Split(MyListCx(i).Path_Sentence, ";")
+                    localdescription.Collab_tenant = pathSentence(0)
+                    localdescription.Collab_Url_To_Contact = pathSentence(1)
+                    localdescription.Collab_ServiceID = CInt(Val(pathSentence(2)))
+                    localdescription.Collab_ContactListID = CInt(Val(pathSentence(3)))
                     res = plug_Collab.InitCX(localdescription)
                     res.Designation = MyListCx(i).Designation
                     res.Plugin = Ctes.PLUGIN_CX_COLLAB

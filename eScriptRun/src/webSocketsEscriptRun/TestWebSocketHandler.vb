@@ -39,11 +39,11 @@ Public Class TestWebSocketHandler
                     Dim guid_user As String = Me.WebSocketContext.QueryString.Get("k")
                     Dim IP As String = String.Empty
                     Dim _httpContext = HttpContext.Current
-                    Dim VarcompressAuthor = _httpContext.Request.ServerVariables("HTTP_X_FORWARDED_FOR")
-                    If String.IsNullOrEmpty(VarcompressAuthor) Then
+                    Dim forwardedFor = _httpContext.Request.ServerVariables("HTTP_X_FORWARDED_FOR")
+                    If String.IsNullOrEmpty(forwardedFor) Then
                         IP = _httpContext.Request.ServerVariables("REMOTE_ADDR")
                     Else
-                        Dim addresses = VarcompressAuthor.Split(","c)
+                        Dim addresses = forwardedFor.Split(","c)
 
                         IP = addresses(0)
                     End If
@@ -272,8 +272,7 @@ Public Class TestWebSocketHandler
 
                         'serialisation json
                         If TextHelper.SocketsClient.ContainsKey(Guid_Company) = True Then
-                            Dim _socketsSend As New SOCKETS
-                            _socketsSend = TextHelper.SocketsClient(Guid_Company)
+                            Dim _socketsSend As SOCKETS = TextHelper.SocketsClient(Guid_Company)
                             _socketsSend.ListSocket.Broadcast("SendClientTo" & user.sender.ToString & "@" & serializer.Serialize(_user).Substring(1))
                         End If
 
@@ -334,12 +333,11 @@ Public Class TestWebSocketHandler
                     End If
 
                     If TextHelper.SocketsClient.ContainsKey(Guid_Company) = True Then
-                        Dim Users_Admin As New SOCKETS
-                        Users_Admin = TextHelper.SocketsClient(Guid_Company)
+                        Dim Sockets_Client As SOCKETS = TextHelper.SocketsClient(Guid_Company)
                         Dim JSON As String
                         Dim serializer As New JavaScriptSerializer
                         JSON = serializer.Serialize(CurrentSocket.Users)
-                        Users_Admin.ListSocket.Broadcast("UsersAdmin" & JSON.Substring(1))
+                        Sockets_Client.ListSocket.Broadcast("UsersAdmin" & JSON.Substring(1))
                     End If
                     Exit Sub
                 End If
@@ -381,8 +379,7 @@ Public Class TestWebSocketHandler
     ''' Retourne la date et l'heure du jour au format AAAAMMJJHHMMSS
     ''' </summary>
     Private Function DateTimeToYYYYMMDDHHMMSS() As String
-        Dim Result As String = Now.Year.ToString & Right("0" & Now.Month.ToString, 2) & Right("0" & Now.Day.ToString, 2) & Right("0" & Now.Hour.ToString, 2) & Right("0" & Now.Minute.ToString, 2) & Right("0" & Now.Second.ToString, 2)
-        Return Result
+        Return Now.Year.ToString & Right("0" & Now.Month.ToString, 2) & Right("0" & Now.Day.ToString, 2) & Right("0" & Now.Hour.ToString, 2) & Right("0" & Now.Minute.ToString, 2) & Right("0" & Now.Second.ToString, 2)
     End Function
 
 End Class
