@@ -29,7 +29,7 @@ Friend Module DataHelpers
         End If
     End Function
 
-    Public Function InsertSeparators(ByVal Texto As String) As String
+    Public Function DoubleQuotes(ByVal Texto As String) As String
         Dim Pos As Integer = InStr(Texto, """")
 
         Do While Pos > 0

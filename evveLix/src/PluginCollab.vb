@@ -405,7 +405,7 @@ Public Class PluginCollab
         Dim l_Full_System_Table_NameA As String
         Dim l_Json_WS As JObject
         Dim l_colonne As String
-        Dim xourl As String
+        Dim pageUrl As String
         Dim request As WebRequest
         Dim l_previous As Integer = -1
 
@@ -427,7 +427,7 @@ Public Class PluginCollab
             Dim l_ContactService_ServiceID As Integer = CInt(tk(0))
             l_ContactService_ContactListID = CInt(tk(2))
 
-            xourl = CX.Collab_Url_To_Contact & "&tenant=" & CX.Collab_tenant & "&ServiceID=" & l_ContactService_ServiceID.ToString & "&op=GetAllContactLists"
+            pageUrl = CX.Collab_Url_To_Contact & "&tenant=" & CX.Collab_tenant & "&ServiceID=" & l_ContactService_ServiceID.ToString & "&op=GetAllContactLists"
 
             If l_previous = l_ContactService_ServiceID Then
                 Continue For
@@ -435,11 +435,11 @@ Public Class PluginCollab
                 l_previous = l_ContactService_ServiceID
             End If
 
-            log4net.LogManager.GetLogger("DataAccess").Error("[" & xourl)
+            log4net.LogManager.GetLogger("DataAccess").Error("[" & pageUrl)
 
             Try
                 Do
-                    request = WebRequest.Create(xourl)
+                    request = WebRequest.Create(pageUrl)
 
                     request.Method = "GET"
                     request.Headers("Authorization") = "Bearer " & CX.Token
@@ -456,7 +456,7 @@ Public Class PluginCollab
                         log4net.LogManager.GetLogger("DataAccess").Error("[" & l_Full_System_Table_Name)
                         l_Json_WS = JObject.Parse(l_Full_System_Table_Name)
                         Dim l_Number As Integer = CInt(Val(l_Json_WS.SelectToken("Number")))
-                        xourl = CStr(l_Json_WS.SelectToken("NextPage"))
+                        pageUrl = CStr(l_Json_WS.SelectToken("NextPage"))
                         Dim varxmlresponse As String = l_Json_WS.SelectToken("xmlresponse").ToString
                         Dim varjsonContent As JArray = JArray.Parse(varxmlresponse)
                         Dim l_Nbre_Colonnes As Integer = varjsonContent.Count
@@ -504,13 +504,13 @@ Public Class PluginCollab
                         Next
 
                     Else
-                        xourl = String.Empty
+                        pageUrl = String.Empty
                     End If
 
-                Loop While xourl <> String.Empty
+                Loop While pageUrl <> String.Empty
 
             Catch ex As Exception
-                log4net.LogManager.GetLogger("DataAccess").Error("Error [" & xourl, ex)
+                log4net.LogManager.GetLogger("DataAccess").Error("Error [" & pageUrl, ex)
                 answer.ErrorCode = "R99J 5"
                 answer.ErrorMessage = "Error [" & answer.ErrorCode & "]: " & ex.Message
                 answer.JsonContent = "R99J-4"

@@ -138,41 +138,41 @@ Public Class PluginICR
 					TCX.JsonContent = String.Empty
 					Dim j As JObject = JObject.Parse(aJson)
 					Dim TempInfo As Array
-					Dim DBComa As String = String.Empty
+					Dim DBType As String = String.Empty
 					Dim Field_Size As String = String.Empty
 					Dim Typ As String = String.Empty
 					For Each token1 In j("tables").ToList
 						TempInfo = token1.ToString.Split(":")
-						DBComa = String.Empty
+						DBType = String.Empty
 						Field_Size = String.Empty
 						Typ = Replace(Replace(TempInfo(1).ToString.ToUpper, Chr(34), String.Empty), " ", String.Empty)
 						If Typ.IndexOf("CHAR") = 0 Then
-							DBComa = "STRING"
+							DBType = "STRING"
 							Field_Size = Typ.Split("(")(1).Replace(")", String.Empty)
 						ElseIf Typ.IndexOf("REAL") = 0 Then
-							DBComa = "DOUBLE"
+							DBType = "DOUBLE"
 							Field_Size = String.Empty
 						Else
-							DBComa = Typ.ToLower
+							DBType = Typ.ToLower
 						End If
-						TCX.JsonContent &= ("<VIEW:" & c_Tables & ":" & c_Table & ">NAME:" & Replace(TempInfo(0).ToString, Chr(34), String.Empty) & Chr(13)) & "DBTYPE:" & DBComa & Chr(13) & "SIZE:" & Field_Size & Chr(13) & "</VIEW>" & Chr(13)
+						TCX.JsonContent &= ("<VIEW:" & c_Tables & ":" & c_Table & ">NAME:" & Replace(TempInfo(0).ToString, Chr(34), String.Empty) & Chr(13)) & "DBTYPE:" & DBType & Chr(13) & "SIZE:" & Field_Size & Chr(13) & "</VIEW>" & Chr(13)
 					Next
 					TCX.JsonContent &= ("<VIEW:" & c_Tables & ":" & c_Table & ">") & "</VIEW"":"":"">" & Chr(13)
 					For Each token1 In j("views").ToList
 						TempInfo = token1.ToString.Split(":")
-						DBComa = String.Empty
+						DBType = String.Empty
 						Field_Size = String.Empty
 						Typ = Replace(Replace(TempInfo(1).ToString.ToUpper, Chr(34), String.Empty), " ", String.Empty)
 						If Typ.IndexOf("CHAR") = 0 Then
-							DBComa = "STRING"
+							DBType = "STRING"
 							Field_Size = Typ.Split("(")(1).Replace(")", String.Empty)
 						ElseIf Typ.IndexOf("REAL") = 0 Then
-							DBComa = "DOUBLE"
+							DBType = "DOUBLE"
 							Field_Size = String.Empty
 						Else
-							DBComa = Typ.ToLower
+							DBType = Typ.ToLower
 						End If
-						TCX.JsonContent &= ("<VIEW:" & c_Views & ":" & c_View & ">NAME:" & Replace(TempInfo(0).ToString, Chr(34), String.Empty) & Chr(13)) & "DBTYPE:" & DBComa & Chr(13) & "SIZE:" & Field_Size & Chr(13) & "</VIEW>" & Chr(13)
+						TCX.JsonContent &= ("<VIEW:" & c_Views & ":" & c_View & ">NAME:" & Replace(TempInfo(0).ToString, Chr(34), String.Empty) & Chr(13)) & "DBTYPE:" & DBType & Chr(13) & "SIZE:" & Field_Size & Chr(13) & "</VIEW>" & Chr(13)
 					Next
 					TCX.JsonContent = DataHelpers.RemoveSuffix(TCX.JsonContent, ",")
 					TCX.JsonContent &= ("</TAG"":"":"""","""">")
@@ -381,8 +381,7 @@ Public Class PluginICR
 				Next
 				Query = DataHelpers.RemoveSuffix(Query, ",")
 				Query &= "}]"
-				Dim body As String = Query
-				Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(body)
+				Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(Query)
 				request.ContentLength = byteData.Length
 				Dim postStream As Stream = request.GetRequestStream()
 				postStream.Write(byteData, 0, byteData.Length)
@@ -408,8 +407,7 @@ Public Class PluginICR
 					Dim readStream As System.IO.StreamReader = New System.IO.StreamReader(receiveStream)
 					Dim aJson As String = readStream.ReadToEnd
 					Dim obj As JObject = JObject.Parse(aJson)
-					Dim CARID = obj.SelectToken("records").ToString() ' On renvoie l'ID part le retour de l'insertion
-					acX.JsonContent = CARID
+					acX.JsonContent = obj.SelectToken("records").ToString() ' On renvoie l'ID part le retour de l'insertion
 					acX.ErrorCode = "SUCCESS0001"
 					acX.ErrorMessage &= ""
 					readStream.Close()
@@ -464,8 +462,7 @@ Public Class PluginICR
 				Next
 				Query = DataHelpers.RemoveSuffix(Query, ",")
 				Query &= "}]"
-				Dim body As String = Query
-				Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(body)
+				Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(Query)
 				request.ContentLength = byteData.Length
 				Dim postStream As Stream = request.GetRequestStream()
 				postStream.Write(byteData, 0, byteData.Length)
@@ -537,8 +534,7 @@ Public Class PluginICR
 			request.Headers.Item("Authorization") = "Bearer " & CX.Token
 			request.ContentType = ("application/json")
 			Dim Query As String = "&f_Records=[{c_id:'" & temp_ID & "',c_lid:" & CampaignId & ",c_firstname:'" & EscapeFormValue(Name) & "',c_lastname:'" & EscapeFormValue(FLname) & "'}]"
-			Dim body As String = Query
-			Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(body)
+			Dim byteData() As Byte = UTF8Encoding.UTF8.GetBytes(Query)
 			request.ContentLength = byteData.Length
 			Dim postStream As Stream = request.GetRequestStream()
 			postStream.Write(byteData, 0, byteData.Length)
@@ -564,8 +560,7 @@ Public Class PluginICR
 				Dim readStream As System.IO.StreamReader = New System.IO.StreamReader(receiveStream)
 				Dim aJson As String = readStream.ReadToEnd
 				Dim obj As JObject = JObject.Parse(aJson)
-				Dim CARID = obj.SelectToken("records").ToString() ' On renvoie l'ID part le retour de l'insertion
-				acX.JsonContent = CARID
+				acX.JsonContent = obj.SelectToken("records").ToString() ' On renvoie l'ID part le retour de l'insertion
 				acX.ErrorCode = String.Empty
 				acX.ErrorMessage = acX.ErrorMessage & ""
 				readStream.Close()

@@ -476,7 +476,7 @@ Public Class PluginMySQL
             Dim Request As String = String.Empty
             Request = Request & "CREATE TABLE `" + NewTableName + "` ("
             'Champs du SCript
-            Dim AFields() As String = Fields.Split(New Char() {CType("@", Char)})
+            Dim AFields() As String = Fields.Split(New Char() {"@"c})
             Dim Field() As String
             Dim FieldPrimay As String = String.Empty
             Dim FieldForm As String = String.Empty
@@ -948,7 +948,7 @@ Public Class PluginMySQL
                 If Header = True Then loader.NumberOfLinesToSkip = 1
 
                 loader.Columns.Clear()
-                Dim ListMatchs() As String = Match.Split(New Char() {CType("@", Char)})
+                Dim ListMatchs() As String = Match.Split(New Char() {"@"c})
                 Dim ListcolumnName(500) As String
                 Dim j1 As Integer = 0
                 Dim ListMatch() As String

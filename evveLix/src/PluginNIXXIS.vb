@@ -162,9 +162,9 @@ Public Class PluginNIXXIS
 
             Dim WS As Stream = WR.GetResponseStream()
 
-            Dim wsrrs As New StreamReader(WS)
+            Dim reader As New StreamReader(WS)
 
-            Dim Output As String = wsrrs.ReadToEnd
+            Dim Output As String = reader.ReadToEnd
             WR.Close()
             Dim JS As JArray = JArray.Parse(Output)
 
@@ -205,9 +205,9 @@ Public Class PluginNIXXIS
 
             Dim WS As Stream = WR.GetResponseStream()
 
-            Dim wsrrs As New StreamReader(WS)
+            Dim reader As New StreamReader(WS)
 
-            Dim Output As String = wsrrs.ReadToEnd
+            Dim Output As String = reader.ReadToEnd
             WR.Close()
 
             If Not Output = String.Empty Then
@@ -236,9 +236,9 @@ Public Class PluginNIXXIS
 
                         WS = WR.GetResponseStream()
 
-                        wsrrs = New StreamReader(WS)
+                        reader = New StreamReader(WS)
 
-                        Output = wsrrs.ReadToEnd
+                        Output = reader.ReadToEnd
                         WR.Close()
 
                         If Not Output = String.Empty Then
@@ -313,11 +313,11 @@ Public Class PluginNIXXIS
                         Dim property_field = DirectCast(Data, JProperty)
                         Dim objectValue = property_field.CreateReader
 
-                        If CStr(property_field.Name.ToString) = "Column" Then
+                        If property_field.Name = "Column" Then
 
                             _Column = CStr(property_field.Value)
 
-                        ElseIf CStr(property_field.Name.ToString) = "MATCH" Then
+                        ElseIf property_field.Name = "MATCH" Then
 
                             _Value = CStr(property_field.Value)
 
@@ -386,8 +386,8 @@ Public Class PluginNIXXIS
                 Dim WS As Stream = WR.GetResponseStream()
                 ' get response stream (should have gotten a JSON response here - but could be anything, 
                 ' it's server dependent)
-                Dim wsrrs As New StreamReader(WS)
-                Dim Output As String = wsrrs.ReadToEnd
+                Dim reader As New StreamReader(WS)
+                Dim Output As String = reader.ReadToEnd
                 If Not Output = String.Empty Then
 
                     Output = Replace(Output, """rows"": [", String.Empty)
@@ -396,7 +396,7 @@ Public Class PluginNIXXIS
                 End If
                 Answer.JsonContent = Output
 
-                wsrrs.Close()
+                reader.Close()
                 WS.Close()
             Else
                 Answer.JsonContent = "{}"
@@ -472,8 +472,8 @@ Public Class PluginNIXXIS
                 Dim WS As Stream = WR.GetResponseStream()
                 ' get response stream (should have gotten a JSON response here - but could be anything, 
                 ' it's server dependent)
-                Dim wsrrs As New StreamReader(WS)
-                Dim Output As String = wsrrs.ReadToEnd
+                Dim reader As New StreamReader(WS)
+                Dim Output As String = reader.ReadToEnd
                 Answer.JsonContent = Output
 
             Else
@@ -585,11 +585,11 @@ Public Class PluginNIXXIS
                     Dim WS As Stream = WR.GetResponseStream()
                     ' get response stream (should have gotten a JSON response here - but could be anything, 
                     ' it's server dependent)
-                    Dim wsrrs As New StreamReader(WS)
-                    Dim Output As String = wsrrs.ReadToEnd
+                    Dim reader As New StreamReader(WS)
+                    Dim Output As String = reader.ReadToEnd
                     Answer.JsonContent = Output
 
-                    wsrrs.Close()
+                    reader.Close()
                     WS.Close()
                     Dim myGUID As String = String.Empty
 
@@ -700,10 +700,10 @@ Public Class PluginNIXXIS
                     Dim WS As Stream = WR.GetResponseStream()
                     ' get response stream (should have gotten a JSON response here - but could be anything, 
                     ' it's server dependent)
-                    Dim wsrrs As New StreamReader(WS)
-                    Dim Output As String = wsrrs.ReadToEnd
+                    Dim reader As New StreamReader(WS)
+                    Dim Output As String = reader.ReadToEnd
                     Answer.JsonContent = Output
-                    wsrrs.Close()
+                    reader.Close()
                     WS.Close()
 
                 Else

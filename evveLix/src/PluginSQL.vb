@@ -571,51 +571,51 @@ Public Class PluginSQL
         Return name.Replace("]", "]]")
     End Function
 
-    Private Function FormatColumnType(ByVal in_s As Object, ByVal in_val As Object) As Object
-        Select Case in_s
+    Private Function FormatColumnType(ByVal ColumnType As Object, ByVal ColumnSize As Object) As Object
+        Select Case ColumnType
             Case "bigint"
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case "bigint identity"
                 FormatColumnType = "bigint"
             Case "binary"
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393090022)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094650)
                 FormatColumnType = StringResourceCache.GetString(-1393094825)
             Case StringResourceCache.GetString(-1393090005)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393090036)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094205)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094181)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094159)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094265)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393089995)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094232)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094210)
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
             Case StringResourceCache.GetString(-1393094314)
-                FormatColumnType = in_s + " (" + in_val.ToString() + ")"
+                FormatColumnType = ColumnType + " (" + ColumnSize.ToString() + ")"
             Case StringResourceCache.GetString(-1393094286)
-                FormatColumnType = in_s + " (" + in_val.ToString() + ")"
+                FormatColumnType = ColumnType + " (" + ColumnSize.ToString() + ")"
             Case StringResourceCache.GetString(-1393094398)
-                FormatColumnType = in_s + " (" + in_val.ToString() + ")"
+                FormatColumnType = ColumnType + " (" + ColumnSize.ToString() + ")"
             Case StringResourceCache.GetString(-1393090502)
-                FormatColumnType = in_s + " (" + in_val.ToString() + ")"
+                FormatColumnType = ColumnType + " (" + ColumnSize.ToString() + ")"
             Case StringResourceCache.GetString(-1393094357)
-                FormatColumnType = in_s + " (" + in_val.ToString() + ")"
+                FormatColumnType = ColumnType + " (" + ColumnSize.ToString() + ")"
             Case StringResourceCache.GetString(-1393089543)
-                FormatColumnType = in_s + " (" + in_val.ToString() + ")"
+                FormatColumnType = ColumnType + " (" + ColumnSize.ToString() + ")"
 
             Case Else
-                FormatColumnType = in_s
+                FormatColumnType = ColumnType
         End Select
     End Function
 
